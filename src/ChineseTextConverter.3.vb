@@ -1,0 +1,188 @@
+Option Compare Text
+Option Strict Off
+Option Explicit On
+
+Imports System.Math
+Imports Microsoft.Office.Interop
+Partial Public Class ChineseTextConverter
+
+    '从字符串中，提取出数字，支持小数点,或除了数字外的其他字符串
+    Public Function ExtractTextSegment(ByVal 字符所在单元格 As String, Optional ByVal 字符类型_数字0非数字1 As Integer = False, Optional ByVal 提取第几段字符_0为最后一个 As Integer = 1) As Object
+        On Error Resume Next
+        Dim 那个正则 As Object : 那个正则 = CreateObject("VBSCRIPT.REGEXP")
+        Dim i As Object, j As Object, k As Object
+        Dim 段字符 As Object
+        If 字符类型_数字0非数字1 = "0" Then
+            j = 字符所在单元格
+            ' Position is 1-based. 0, or any position past the last match, takes the last match.
+            k = 提取第几段字符_0为最后一个 - 1
+            With 那个正则
+                .Global = True : .Pattern = "\d+\.?\d+" : i = .Execute(j)
+                If k >= i.Count Or k = -1 Then k = i.Count - 1
+                段字符 = i.Item(k).Value
+            End With
+            ' The first pattern needs two or more digits. For a lone digit the error is skipped,
+            ' and this fallback finds it.
+            If 段字符 = "" Then
+                With 那个正则
+                    .Global = True : .Pattern = "[0-9]" : i = .Execute(j)
+                    If k >= i.Count Or k = -1 Then k = i.Count - 1
+                    段字符 = i.Item(k).Value
+                End With
+            End If
+            ExtractTextSegment = 段字符
+        Else
+            j = 字符所在单元格
+            k = 提取第几段字符_0为最后一个 - 1
+
+            With 那个正则
+                ' Only runs of two or more non-digit characters match.
+                .Global = True : .Pattern = "\D+\D+" : i = .Execute(j)
+                If k >= i.Count Or k = -1 Then k = i.Count - 1
+                ExtractTextSegment = i.Item(k).Value
+            End With
+        End If
+        那个正则 = Nothing
+    End Function
+
+
+    Public Function ToChineseCurrency(ByVal 数字内容 As Excel.Range) As Object
+        On Error Resume Next
+        Dim 数字 As String, 文字 As String, 角或分 As String, 元 As String, 文字变分 As String
+        Dim zhengshu, xiaoshu
+        Dim daxie
+        Dim zhiding_jf As String
+        Dim xls As Excel.Application : xls = GetObject(, "Excel.Application")
+        Dim 乘数
+        Dim 正负号 As String
+
+        乘数 = 数字内容.Value
+        '***** 整数与小数分开 ******
+        zhengshu = Int(Abs(乘数))
+        ' Excel's Round rounds halves away from zero, unlike the imported Math.Round.
+        xiaoshu = xls.Round(Abs(乘数) - zhengshu, 2)
+        '*********  整数大写  **************
+        daxie = (xiaoshu * 10 - Int(xiaoshu * 10)) / 10
+        数字 = xls.Text(zhengshu, "[DBNum2]")
+        元 = "元"
+        If xiaoshu < 0.1 Then
+            角或分 = ""
+        Else
+            角或分 = "角"
+        End If
+        If daxie < 0.01 Then
+            zhiding_jf = "整"
+        Else
+            zhiding_jf = "分"
+        End If
+
+
+        '*********** 小数大写  **************
+        If daxie < 0.01 Then
+            文字 = ""
+        Else
+            文字 = xls.Text(xls.Round(daxie * 100, 0), "[DBNum2]")
+        End If
+        ' For 12.05 this gives 零, so the result is 壹拾贰元零伍分.
+        If xiaoshu = 0 Then
+            文字变分 = ""
+        Else
+            文字变分 = xls.Text(Int(xiaoshu * 10), "[DBNum2]")
+        End If
+
+        If 乘数 < 0 Then
+            正负号 = "负"
+        Else
+            正负号 = ""
+        End If
+        ToChineseCurrency = 正负号 & 数字 & 元 & 文字变分 & 角或分 & 文字 & zhiding_jf
+    End Function
+
+
+    Public Function FromChineseCurrency(ByVal 大写内容 As Excel.Range) As Object
+        On Error Resume Next
+        Dim 位, 数字 As String
+        Dim A, k As Long
+        Dim n As Integer
+        Dim s1 As String, s2
+        Dim l, j As Long
+        Dim xls As Excel.Application : xls = GetObject(, "Excel.Application")
+        xls.Application.Volatile(True)
+
+        位 = "分角元拾佰仟万   亿"
+        数字 = "零壹贰叁肆伍陆柒捌玖 "
+        l = 1
+        s1 = 大写内容.Value
+        s1 = Replace(s1, "整", "")
+        s1 = Replace(s1, "亿", ")亿")
+        s1 = Replace(s1, "万", ")万")
+        If s1 <> "" Then
+            j = Len(s1)
+            For k = 1 To j
+                ' The flag l stops the bracket for 万 from being added twice.
+                If Mid(s1, k, 1) = "万" And l = 1 Then
+                    s1 = "(" & s1
+                    l = 0
+                End If
+                ' A 亿 group gets its own brackets, and a 万 after it opens a second group, so 壹亿贰万
+                ' becomes (壹)亿(贰)万.
+                If Mid(s1, k, 1) = "亿" Then
+                    s1 = "(" & s1
+                    l = 0
+                    For A = k + 3 To j + 2
+                        If Mid(s1, A, 1) = "万" Then
+                            s1 = Replace(s1, "亿", "亿" & "(")
+                            Exit For
+                        End If
+                    Next
+                    Exit For
+                End If
+            Next
+            For n = 0 To 10
+                s1 = Replace(s1, Mid(数字, n + 1, 1), n)
+                ' Each unit becomes a power of ten from its position minus two, so 壹拾贰元叁角伍分
+                ' becomes 1*10+2*1+3*0.1+5*0.01, which evaluates to 12.35.
+                s1 = Replace(s1, Mid(位, n + 1, 1), "*" & 10 ^ (n - 2) & "+")
+            Next
+
+            ' Drop plus signs left before a closing bracket, between adjacent units and at the
+            ' end, so 贰仟元 gives 2*1000*1.
+            s1 = Replace(s1, "+)", ")")
+            s1 = Replace(s1, "+*", "*")
+            j = Len(s1) : s1 = Left(s1, j - 1)
+            If Left(s1, 1) = "负" Then
+                s1 = Replace(s1, "负", "")
+                s2 = xls.Application.Evaluate(s1) * (-1)
+            Else
+                s2 = xls.Application.Evaluate(s1)
+            End If
+        End If
+        xls = Nothing
+        FromChineseCurrency = s2
+    End Function
+
+    Public Function GetChineseWeekday(ByVal 日期 As Date) As Object
+        On Error Resume Next
+        Dim xls As Excel.Application : xls = GetObject(, "Excel.Application")
+        GetChineseWeekday = xls.Choose(xls.Weekday(日期, 2), "星期一", "星期二", "星期三", "星期四", "星期五", "星期六", "星期日")
+    End Function
+
+    Public Function GetWeekdayName(ByVal 数字1到7 As Integer, Optional ByVal _0为中文1为英文 As Integer = False) As Object
+        On Error Resume Next
+        Dim xls As Excel.Application : xls = GetObject(, "Excel.Application")
+        If _0为中文1为英文 = 1 Then
+            ' Serial 2 is a Monday in Excel's date system, so inputs 1 to 7 run Monday to Sunday.
+            GetWeekdayName = xls.Text(数字1到7 + 1, "DDDD")
+        Else
+            GetWeekdayName = xls.Text(数字1到7 + 1, "aaaa")
+        End If
+    End Function
+
+    Public Function GetMonthsBetween(ByVal 起始时间 As Date, ByVal 结束时间 As Date) As Object
+        On Error Resume Next
+        ' The day of month is ignored: the 31st to the 1st of the next month counts as 1, and an
+        ' earlier end gives a negative count.
+        GetMonthsBetween = 12 * (Year(结束时间) - Year(起始时间)) + (Month(结束时间) - Month(起始时间))
+    End Function
+
+End Class
