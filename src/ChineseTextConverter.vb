@@ -6,6 +6,7 @@ Imports Microsoft.Office.Interop
 ''这个文件放函数
 <ClassInterface(ClassInterfaceType.AutoDual)>
 <ComVisible(True)>
+<Guid(ChineseTextConverter.ClassId)>
 Partial Public Class ChineseTextConverter
     Public Const ClassId As String = "d723b17f-7114-41e6-ac56-3e0ac12a41e7"
     Public Const InterfaceId As String = "86283b4d-f8fd-4275-8ad6-f9bc987c65a0"

@@ -1,0 +1,28 @@
+' Does Excel's part, and no more: a Chinese Excel with one workbook, the add-in created as Excel
+' creates an automation add-in (by its ProgId), and a few formulas computed through it.
+Module Program
+    Sub Main()
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("zh-CN")
+        Dim excel As New Application()
+        Dim sheet = excel.Workbooks.Add().Sheets(1)
+        sheet.Range("A1").Value = "中国银行"
+        sheet.Range("A2").Value = 12.35
+        sheet.Range("A3").Value = "a-b-c"
+        sheet.Range("B1").Value = "张三" : sheet.Range("C1").Value = 5000
+        sheet.Range("B2").Value = "李四" : sheet.Range("C2").Value = 8000
+        sheet.Range("E1").Value = "李"
+
+        Dim addIn = CreateObject("ExcelLookup.ChineseTextConverter")
+        Show("=GetPinyinInitials(A1)", addIn.GetPinyinInitials(sheet.Range("A1").Value))
+        Show("=ToChineseCurrency(A2)", addIn.ToChineseCurrency(sheet.Range("A2")))
+        Show("=ExtractDelimitedPart(A3,""-"",2)", addIn.ExtractDelimitedPart(sheet.Range("A3"), "-", 2))
+        Show("=CalculateIncomeTax(10000,5000)", addIn.CalculateIncomeTax(10000, 5000))
+        Show("=GetWeekdayName(1)", addIn.GetWeekdayName(1))
+        Show("=fxNLOOK(E1,$B$1:$C$2,2)", addIn.fxNLOOK(sheet.Range("E1"), sheet.Range("$B$1:$C$2"), "2"))
+        Show("=JoinCellTexts(B1:B2,""、"")", addIn.JoinCellTexts(sheet.Range("B1:B2"), "、"))
+    End Sub
+
+    Private Sub Show(formula As String, result As Object)
+        Console.WriteLine(formula & "  →  " & CStr(result))
+    End Sub
+End Module
