@@ -129,9 +129,7 @@ Public Class Range
     ''' <summary>The height of the first row; setting sets every row of the range. A hidden row has height 0.</summary>
     Public Property RowHeight As Object
         Get
-            Dim height As Double = 14.25
-            Sheet.RowHeights.TryGetValue(R1, height)
-            Return height
+            Return If(Sheet.RowHeights.ContainsKey(R1), Sheet.RowHeights(R1), 14.25)
         End Get
         Set(value As Object)
             For r = R1 To R2 : Sheet.RowHeights(r) = CDbl(value) : Next
@@ -141,9 +139,7 @@ Public Class Range
     ''' <summary>The width of the first column; setting sets every column of the range. A hidden column has width 0.</summary>
     Public Property ColumnWidth As Object
         Get
-            Dim width As Double = 8.38
-            Sheet.ColumnWidths.TryGetValue(C1, width)
-            Return width
+            Return If(Sheet.ColumnWidths.ContainsKey(C1), Sheet.ColumnWidths(C1), 8.38)
         End Get
         Set(value As Object)
             For c = C1 To C2 : Sheet.ColumnWidths(c) = CDbl(value) : Next
