@@ -19,6 +19,7 @@ Module Program
         Show("=CalculateIncomeTax(10000,5000)", addIn.CalculateIncomeTax(10000, 5000))
         Show("=GetWeekdayName(1)", addIn.GetWeekdayName(1))
         Show("=fxNLOOK(E1,$B$1:$C$2,2)", addIn.fxNLOOK(sheet.Range("E1"), sheet.Range("$B$1:$C$2"), "2"))
+        Show("=ExtractTextSegment(""第3名得分98.5"",0,0)", addIn.ExtractTextSegment("第3名得分98.5", 0, 0))
         Show("=JoinCellTexts(B1:B2,""、"")", addIn.JoinCellTexts(sheet.Range("B1:B2"), "、"))
     End Sub
 

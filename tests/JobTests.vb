@@ -151,6 +151,26 @@ Public Class JobTests
         Assert.Equal(2, AddIn.CountCellsMatchingColor(Sheet.Range("H1"), Sheet.Range("C1:C4")))
     End Sub
 
+    <Fact> Sub ExtractTextSegment_numbers_and_other_runs()
+        Assert.Equal("12.5", AddIn.ExtractTextSegment("ab12.5cd34ef"))
+        Assert.Equal("34", AddIn.ExtractTextSegment("ab12.5cd34ef", 0, 0))
+        Assert.Equal("34", AddIn.ExtractTextSegment("ab12.5cd34ef", 0, 5))
+        Assert.Equal("3", AddIn.ExtractTextSegment("第3名"))
+        Assert.Equal("cd", AddIn.ExtractTextSegment("ab12.5cd34ef", 1, 2))
+        Assert.Equal("ef", AddIn.ExtractTextSegment("ab12.5cd34ef", 1, 0))
+    End Sub
+
+    <Fact> Sub SumExtractedNumbers_adds_the_first_number_of_each_cell()
+        Fill(Sheet, "H1", "ab12.5cd3", "第3名", "无")
+        Assert.Equal(15.5, AddIn.SumExtractedNumbers(Sheet.Range("H1:J1")))
+    End Sub
+
+    <Fact> Sub RankPersonalScore_counts_distinct_higher_scores()
+        Fill(Sheet, "H1", 90, 90, 85)
+        Assert.Equal(2, AddIn.RankPersonalScore(Sheet.Range("H1:J1"), 85))
+        Assert.Equal("越界", AddIn.RankPersonalScore(Sheet.Range("H1:J1"), 95))
+    End Sub
+
     <Fact> Sub Registration_is_written_and_removed()
         Dim key = "CLSID\{D723B17F-7114-41E6-AC56-3E0AC12A41E7}\Programmable"
         ExcelLookup.ChineseTextConverter.RegisterFunction(GetType(ExcelLookup.ChineseTextConverter))
