@@ -3,6 +3,8 @@
 Module Program
     Sub Main()
         Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("zh-CN")
+        ' As the installer would: hreg names the folder of the area database sf.mdb.
+        Microsoft.Win32.Registry.CurrentUser.CreateSubKey("Software\FcExcel").SetValue("hreg", AppDomain.CurrentDomain.BaseDirectory)
         Dim excel As New Application()
         Dim sheet = excel.Workbooks.Add().Sheets(1)
         sheet.Range("A1").Value = "中国银行"
@@ -11,6 +13,7 @@ Module Program
         sheet.Range("B1").Value = "张三" : sheet.Range("C1").Value = 5000
         sheet.Range("B2").Value = "李四" : sheet.Range("C2").Value = 8000
         sheet.Range("E1").Value = "李"
+        sheet.Range("F1").Value = "440305199001011234"
 
         Dim addIn = CreateObject("ExcelLookup.ChineseTextConverter")
         Show("=GetPinyinInitials(A1)", addIn.GetPinyinInitials(sheet.Range("A1").Value))
@@ -20,6 +23,7 @@ Module Program
         Show("=GetWeekdayName(1)", addIn.GetWeekdayName(1))
         Show("=fxNLOOK(E1,$B$1:$C$2,2)", addIn.fxNLOOK(sheet.Range("E1"), sheet.Range("$B$1:$C$2"), "2"))
         Show("=ExtractTextSegment(""第3名得分98.5"",0,0)", addIn.ExtractTextSegment("第3名得分98.5", 0, 0))
+        Show("=LookupRegion(F1)", addIn.LookupRegion(sheet.Range("F1")))
         Show("=JoinCellTexts(B1:B2,""、"")", addIn.JoinCellTexts(sheet.Range("B1:B2"), "、"))
     End Sub
 

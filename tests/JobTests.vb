@@ -171,6 +171,19 @@ Public Class JobTests
         Assert.Equal("越界", AddIn.RankPersonalScore(Sheet.Range("H1:J1"), 95))
     End Sub
 
+    <Fact> Sub LookupRegion_parts_unknown_areas_and_the_notice()
+        Microsoft.Win32.Registry.CurrentUser.CreateSubKey("Software\FcExcel").SetValue("hreg", AppDomain.CurrentDomain.BaseDirectory)
+        Fill(Sheet, "H1", "440305199001011234", "999999199001011234", "ab0305199001011234")
+        Dim parts = {"广东省深圳市南山区", "广东省", "深圳市", "南山区"}
+        For part = 0 To 3
+            Assert.Equal(parts(part), AddIn.LookupRegion(Sheet.Range("H1"), part))
+        Next
+        Assert.Equal("", AddIn.LookupRegion(Sheet.Range("I1")))
+        Assert.Equal("", AddIn.LookupRegion(Sheet.Range("J1")))
+        Sheet.Range("H51").Value = "440305199001011234"
+        Assert.Equal(Notice, AddIn.LookupRegion(Sheet.Range("H51")))
+    End Sub
+
     <Fact> Sub Registration_is_written_and_removed()
         Dim key = "CLSID\{D723B17F-7114-41E6-AC56-3E0AC12A41E7}\Programmable"
         ExcelLookup.ChineseTextConverter.RegisterFunction(GetType(ExcelLookup.ChineseTextConverter))
