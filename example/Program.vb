@@ -3,8 +3,12 @@
 Module Program
     Sub Main()
         Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("zh-CN")
-        ' As the installer would: hreg names the folder of the area database sf.mdb.
-        Microsoft.Win32.Registry.CurrentUser.CreateSubKey("Software\FcExcel").SetValue("hreg", AppDomain.CurrentDomain.BaseDirectory)
+        ' As the installer would: hreg names the folder of the area database sf.mdb. Flushed, so that
+        ' the add-in's own opening of the key reads it.
+        Using key = Microsoft.Win32.Registry.CurrentUser.CreateSubKey("Software\FcExcel")
+            key.SetValue("hreg", AppDomain.CurrentDomain.BaseDirectory)
+            key.Flush()
+        End Using
         Dim excel As New Application()
         Dim sheet = excel.Workbooks.Add().Sheets(1)
         sheet.Range("A1").Value = "中国银行"

@@ -172,7 +172,10 @@ Public Class JobTests
     End Sub
 
     <Fact> Sub LookupRegion_parts_unknown_areas_and_the_notice()
-        Microsoft.Win32.Registry.CurrentUser.CreateSubKey("Software\FcExcel").SetValue("hreg", AppDomain.CurrentDomain.BaseDirectory)
+        Using key = Microsoft.Win32.Registry.CurrentUser.CreateSubKey("Software\FcExcel")
+            key.SetValue("hreg", AppDomain.CurrentDomain.BaseDirectory.TrimEnd("/"c) & "/")
+            key.Flush()
+        End Using
         Fill(Sheet, "H1", "440305199001011234", "999999199001011234", "ab0305199001011234")
         Dim parts = {"广东省深圳市南山区", "广东省", "深圳市", "南山区"}
         For part = 0 To 3
