@@ -28,6 +28,7 @@ Module Program
         Show("=fxNLOOK(E1,$B$1:$C$2,2)", addIn.fxNLOOK(sheet.Range("E1"), sheet.Range("$B$1:$C$2"), "2"))
         Show("=ExtractTextSegment(""第3名得分98.5"",0,0)", addIn.ExtractTextSegment("第3名得分98.5", 0, 0))
         Show("=LookupRegion(F1)", addIn.LookupRegion(sheet.Range("F1")))
+        Show("=TranslateText(""你好 世界"")", addIn.TranslateText("你好 世界"))
         Show("=JoinCellTexts(B1:B2,""、"")", addIn.JoinCellTexts(sheet.Range("B1:B2"), "、"))
     End Sub
 

@@ -187,6 +187,23 @@ Public Class JobTests
         Assert.Equal(Notice, AddIn.LookupRegion(Sheet.Range("H51")))
     End Sub
 
+    <Fact> Sub TranslateText_through_the_service_stand_in()
+        Dim probe As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+        probe.Start()
+        Dim port = CType(probe.LocalEndpoint, Net.IPEndPoint).Port
+        probe.Stop()
+        Dim service = Translator.TranslationService.Start(port)
+        Dim proxy = Net.WebRequest.DefaultWebProxy
+        Net.WebRequest.DefaultWebProxy = New Net.WebProxy("http://127.0.0.1:" & port)
+        Try
+            Assert.Equal("hello world", AddIn.TranslateText("你好 世界"))
+            Assert.Equal("", AddIn.TranslateText(" "))
+        Finally
+            Net.WebRequest.DefaultWebProxy = proxy
+            service.Stop()
+        End Try
+    End Sub
+
     <Fact> Sub Registration_is_written_and_removed()
         Dim key = "CLSID\{D723B17F-7114-41E6-AC56-3E0AC12A41E7}\Programmable"
         ExcelLookup.ChineseTextConverter.RegisterFunction(GetType(ExcelLookup.ChineseTextConverter))
