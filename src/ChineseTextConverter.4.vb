@@ -212,9 +212,9 @@ Partial Public Class ChineseTextConverter
 
         Dim CounT As Long
 
-        ' Mode 1 uses the cell as a Like pattern as it stands. Mode 0 wraps it in "*" for a
+        ' Mode 0 uses the cell as a Like pattern as it stands. Mode 1 wraps it in "*" for a
         ' contains match. Option Compare Text makes both case-insensitive.
-        If _0精确匹配1模糊匹配 = 1 Then       '精确匹配和模糊匹配
+        If _0精确匹配1模糊匹配 = 0 Then       '精确匹配和模糊匹配
             YDZ = 查找值的单元格.Value
         Else
             YDZ = "*" & 查找值的单元格.Value & "*"
@@ -288,9 +288,9 @@ Partial Public Class ChineseTextConverter
                             wn = wf
                             ' A column number of 0 is treated the same as 1.
                             If wn > 0 Then wn = wn - 1
-                            fxDLOOK = objExcel.Cells(Dv + R_N - 1, Col_A + wn).Value
+                            fxDLOOK = gg.Parent.Cells(Dv + R_N - 1, Col_A + wn).Value
                         Else
-                            fxDLOOK = objExcel.Cells(Dv + R_N - 1, wf).Value
+                            fxDLOOK = gg.Parent.Cells(Dv + R_N - 1, wf).Value
                         End If
                         Exit For
                     End If

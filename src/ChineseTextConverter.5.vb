@@ -136,10 +136,10 @@ Partial Public Class ChineseTextConverter
                             iFound = iFound - 1
                         End If
 
-                        fxTLOOK = App.Cells(libk + iRow - 1, LFX + iFound).Value
+                        fxTLOOK = rngVR.Parent.Cells(libk + iRow - 1, LFX + iFound).Value
                     Else
                         ' A non-numeric column is passed to Cells as a column letter such as "C".
-                        fxTLOOK = App.Cells(libk + iRow - 1, vSpaceB).Value
+                        fxTLOOK = rngVR.Parent.Cells(libk + iRow - 1, vSpaceB).Value
                     End If
 
 
@@ -283,9 +283,9 @@ Partial Public Class ChineseTextConverter
                         iFound = iFound - 1
                     End If
 
-                    vGZB = App.Cells(libk + iRow - 1, LFX + iFound).Value
+                    vGZB = rngVR.Parent.Cells(libk + iRow - 1, LFX + iFound).Value
                 Else
-                    vGZB = App.Cells(libk + iRow - 1, vSpaceB).Value
+                    vGZB = rngVR.Parent.Cells(libk + iRow - 1, vSpaceB).Value
                 End If
 
                 ' Every match is appended after a full-width comma. Right drops the leading one,
@@ -414,9 +414,9 @@ Partial Public Class ChineseTextConverter
                                 iFound = iFound - 1
                             End If
 
-                            fxDGLOOK = App.Cells(libk + iRow - 1, LFX + iFound).Value
+                            fxDGLOOK = rngVR.Parent.Cells(libk + iRow - 1, LFX + iFound).Value
                         Else
-                            fxDGLOOK = App.Cells(libk + iRow - 1, vSpaceB).Value
+                            fxDGLOOK = rngVR.Parent.Cells(libk + iRow - 1, vSpaceB).Value
                         End If
 
                         Exit For

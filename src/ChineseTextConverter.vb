@@ -25,9 +25,8 @@ Partial Public Class ChineseTextConverter
         For Each 拼接的一格 In 字符串所在区域.Cells
             拼接中 = 拼接中 & 用来连接的字符 & 拼接的一格.Value
         Next
-        ' Only the first character is dropped, so a one-character separator leaves no leading
-        ' separator.
-        JoinCellTexts = Mid(拼接中, 2)
+        ' The separator before the first cell is dropped, whatever its length.
+        JoinCellTexts = Mid(拼接中, Len(用来连接的字符) + 1)
     End Function
 
     ''获取批注中的信息

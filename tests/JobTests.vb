@@ -22,8 +22,10 @@ Public Class JobTests
         Next
     End Sub
 
-    <Fact> Sub JoinCellTexts_joins_a_range()
+    <Fact> Sub JoinCellTexts_drops_only_the_leading_separator()
         Assert.Equal("张三,李四,张三", AddIn.JoinCellTexts(Sheet.Range("A1:A3"), ","))
+        Assert.Equal("张三, 李四, 张三", AddIn.JoinCellTexts(Sheet.Range("A1:A3"), ", "))
+        Assert.Equal("张三李四张三", AddIn.JoinCellTexts(Sheet.Range("A1:A3"), ""))
     End Sub
 
     <Fact> Sub GetCommentText_with_and_without_author()
@@ -110,6 +112,28 @@ Public Class JobTests
         Assert.Equal("技术", AddIn.fxDGLOOK(Sheet.Range("E1"), Sheet.Range("$A$1:$C$4"), "2", 2))
         Assert.Equal("技术", AddIn.fxDGLOOK(Sheet.Range("E1"), Sheet.Range("$A$1:$C$4"), "B", 2))
         Assert.Equal("", AddIn.fxDGLOOK(Sheet.Range("E1"), Sheet.Range("$A$1:$C$4"), "2", 3))
+    End Sub
+
+    <Fact> Sub fxDLOOK_mode_0_is_exact_and_mode_1_fuzzy()
+        Sheet.Range("A5").Value = "Lily" : Sheet.Range("C5").Value = 9000
+        Sheet.Range("E4").Value = "Li"
+        Assert.Equal("", AddIn.fxDLOOK(Sheet.Range("E4"), Sheet.Range("$A$1:$C$5"), "3", 0))
+        Assert.Equal(9000, AddIn.fxDLOOK(Sheet.Range("E4"), Sheet.Range("$A$1:$C$5"), "3", 1))
+    End Sub
+
+    <Fact> Sub Lookups_read_a_table_on_another_sheet_or_workbook()
+        Dim other = Excel.Workbooks.Add()
+        other.Name = "Book2.xlsx"
+        For Each table In {Sheet.Parent.Sheets.Add(), other.Sheets(1)}
+            Fill(table, "A1", "张三", "研发", 9000)
+            Fill(table, "A2", "李四", "行政", 9100)
+            Sheet.Activate()
+            Sheet.Range("H1").Value = "李四" : Sheet.Range("I1").Value = "行政"
+            Assert.Equal(9000, AddIn.fxDLOOK(Sheet.Range("E1"), table.Range("$A$1:$C$2"), "3"))
+            Assert.Equal(9100, AddIn.fxTLOOK(Sheet.Range("H1:I1"), table.Range("$A$1:$C$2"), "C"))
+            Assert.Equal("研发", AddIn.LookupFuzzyAllMatches(Sheet.Range("E1"), table.Range("$A$1:$C$2"), "2"))
+            Assert.Equal("研发", AddIn.fxDGLOOK(Sheet.Range("E1"), table.Range("$A:$C"), "2", 1))
+        Next
     End Sub
 
     <Fact> Sub Lookups_on_whole_column_tables()
