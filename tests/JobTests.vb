@@ -1,10 +1,8 @@
-' The jobs that need only Excel, through ChineseTextConverter on stand-in workbooks, then the rules they rest on.
-<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
-
+' The jobs, through ChineseTextConverter on stand-in workbooks and COM servers, then the rules they rest on.
 Public Class JobTests
-    Protected ReadOnly Excel As New Application()
-    Protected ReadOnly Sheet As Worksheet = Excel.Workbooks.Add().Sheets(1)
-    Protected ReadOnly AddIn As New ExcelLookup.ChineseTextConverter()
+    Private ReadOnly Excel As New Application()
+    Private ReadOnly Sheet As Worksheet = Excel.Workbooks.Add().Sheets(1)
+    Private ReadOnly AddIn As New ExcelLookup.ChineseTextConverter()
     Private Const Notice = "【未注册】50行内有效"
 
     Public Sub New()
@@ -15,7 +13,7 @@ Public Class JobTests
         Fill(Sheet, "A4", "王小五", "销售", 8000)
     End Sub
 
-    Protected Shared Sub Fill(sheet As Worksheet, first As String, ParamArray values() As Object)
+    Private Shared Sub Fill(sheet As Worksheet, first As String, ParamArray values() As Object)
         Dim cell = sheet.Range(first)
         For i = 0 To values.Length - 1
             If Not Equals(values(i), "") Then cell.Cells(1, i + 1).Value = values(i)

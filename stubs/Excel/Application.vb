@@ -84,7 +84,7 @@ Public Class Application
             Case "aaaa" : Return "星期" & "日一二三四五六".Chars(Weekday(Arg1) - 1)
             Case "DDDD" : Return Date.FromOADate(CDbl(Arg1)).DayOfWeek.ToString()
         End Select
-        Return Format(Arg1, Arg2)
+        Throw New NotSupportedException("Only the formats [DBNum2], aaaa and DDDD are stood in for.")
     End Function
 
     Private Shared Function Capital(n As Long) As String

@@ -17,10 +17,9 @@ Public Class Workbooks
         Return book
     End Function
 
-    Default Public ReadOnly Property Item(Index As Object) As Workbook
+    Default Public ReadOnly Property Item(Index As String) As Workbook
         Get
-            If IsNumeric(Index) Then Return List(CInt(Index) - 1)
-            Return List.Find(Function(book) book.Name = CStr(Index))
+            Return List.Find(Function(book) book.Name = Index)
         End Get
     End Property
 End Class
