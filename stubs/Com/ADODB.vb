@@ -7,10 +7,10 @@ Imports Mono.Data.Sqlite
 Public Class Connection
     Friend Database As SqliteConnection
 
-    ''' <summary>Opens the file named by the connection string's "data source"; the provider and the other keys are not needed by SQLite.</summary>
+    ''' <summary>Opens the file named by the connection string's "data source", an error when it is missing; the provider and the other keys are not needed by SQLite.</summary>
     Public Sub Open(ConnectionString As String)
         Dim keys As New Data.Common.DbConnectionStringBuilder With {.ConnectionString = ConnectionString}
-        Database = New SqliteConnection("Data Source=" & CStr(keys("data source")))
+        Database = New SqliteConnection("Data Source=" & CStr(keys("data source")) & ";FailIfMissing=True")
         Database.Open()
     End Sub
 
