@@ -42,7 +42,7 @@ Public Class Range
     ''' <summary>One cell: its value. Several: a 1-based two-dimensional array. Setting fills every cell.</summary>
     Public Property Value As Object
         Get
-            If R1 = R2 AndAlso C1 = C2 Then Return Sheet.Cell(R1, C1).Value
+            If R1 = R2 AndAlso C1 = C2 Then Return TopLeft().Value
             Dim values = Array.CreateInstance(GetType(Object), {CInt(R2 - R1 + 1), CInt(C2 - C1 + 1)}, {1, 1})
             For r = R1 To R2
                 For c = C1 To C2
@@ -53,7 +53,7 @@ Public Class Range
         End Get
         Set(value As Object)
             For Each cell As Range In Me
-                Sheet.Cell(cell.R1, cell.C1).Value = value
+                cell.TopLeft().Value = value
             Next
         End Set
     End Property
@@ -110,13 +110,13 @@ Public Class Range
     ''' <summary>The comment of the top left cell, Nothing when it has none.</summary>
     Public ReadOnly Property Comment As Comment
         Get
-            Return Sheet.Cell(R1, C1).Comment
+            Return TopLeft().Comment
         End Get
     End Property
 
     ''' <summary>A comment on the top left cell; its author is Application.UserName.</summary>
     Public Function AddComment(Optional Text As Object = Nothing) As Comment
-        Sheet.Cell(R1, C1).Comment = New Comment With {.Author = Sheet.Parent.App.UserName, .Content = CStr(Text)}
+        TopLeft().Comment = New Comment With {.Author = Sheet.Parent.App.UserName, .Content = CStr(Text)}
         Return Comment
     End Function
 

@@ -33,12 +33,6 @@ Public Class Workbook
         Me.App = app : Me.Name = name
         Sheets = New Sheets(Me)
     End Sub
-
-    Public ReadOnly Property Worksheets As Sheets
-        Get
-            Return Sheets
-        End Get
-    End Property
 End Class
 
 Public Class Sheets
