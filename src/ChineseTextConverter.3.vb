@@ -17,12 +17,12 @@ Partial Public Class ChineseTextConverter
             ' Position is 1-based. 0, or any position past the last match, takes the last match.
             k = 提取第几段字符_0为最后一个 - 1
             With 那个正则
-                .Global = True : .Pattern = "\d+\.?\d+" : i = .Execute(j)
+                .Global = True : .Pattern = "\d+(\.\d+)?" : i = .Execute(j)
                 If k >= i.Count Or k = -1 Then k = i.Count - 1
                 段字符 = i.Item(k).Value
             End With
-            ' The first pattern needs two or more digits. For a lone digit the error is skipped,
-            ' and this fallback finds it.
+            ' The first pattern takes lone digits too, so this fallback runs only when there is
+            ' no digit at all.
             If 段字符 = "" Then
                 With 那个正则
                     .Global = True : .Pattern = "[0-9]" : i = .Execute(j)
@@ -52,13 +52,13 @@ Partial Public Class ChineseTextConverter
         Dim zhengshu, xiaoshu
         Dim daxie
         Dim zhiding_jf As String
-        Dim xls As Excel.Application : xls = GetObject(, "Excel.Application")
+        Dim xls As Object : xls = GetObject(, "Excel.Application")
         Dim 乘数
         Dim 正负号 As String
 
         乘数 = 数字内容.Value
         '***** 整数与小数分开 ******
-        zhengshu = Int(Abs(乘数))
+        zhengshu = Int(xls.Round(Abs(乘数), 2))
         ' Excel's Round rounds halves away from zero, unlike the imported Math.Round.
         xiaoshu = xls.Round(Abs(乘数) - zhengshu, 2)
         '*********  整数大写  **************
@@ -150,7 +150,7 @@ Partial Public Class ChineseTextConverter
             s1 = Replace(s1, "+)", ")")
             s1 = Replace(s1, "+*", "*")
             j = Len(s1) : s1 = Left(s1, j - 1)
-            If Left(s1, 1) = "负" Then
+            If InStr(s1, "负") > 0 Then
                 s1 = Replace(s1, "负", "")
                 s2 = xls.Application.Evaluate(s1) * (-1)
             Else
@@ -163,13 +163,13 @@ Partial Public Class ChineseTextConverter
 
     Public Function GetChineseWeekday(ByVal 日期 As Date) As Object
         On Error Resume Next
-        Dim xls As Excel.Application : xls = GetObject(, "Excel.Application")
+        Dim xls As Object : xls = GetObject(, "Excel.Application")
         GetChineseWeekday = xls.Choose(xls.Weekday(日期, 2), "星期一", "星期二", "星期三", "星期四", "星期五", "星期六", "星期日")
     End Function
 
     Public Function GetWeekdayName(ByVal 数字1到7 As Integer, Optional ByVal _0为中文1为英文 As Integer = False) As Object
         On Error Resume Next
-        Dim xls As Excel.Application : xls = GetObject(, "Excel.Application")
+        Dim xls As Object : xls = GetObject(, "Excel.Application")
         If _0为中文1为英文 = 1 Then
             ' Serial 2 is a Monday in Excel's date system, so inputs 1 to 7 run Monday to Sunday.
             GetWeekdayName = xls.Text(数字1到7 + 1, "DDDD")

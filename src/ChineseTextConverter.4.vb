@@ -21,6 +21,7 @@ Partial Public Class ChineseTextConverter
 
         key = mfID.OpenSubKey("Software\\FcExcel")
         hreg = key.GetValue("hreg")
+        key.Close()
 
         ' "KK" marks an unregistered copy, and every function compares against it.
         If _registrationState = "" Then _registrationState = "KK"
@@ -125,7 +126,7 @@ Partial Public Class ChineseTextConverter
             bc = objExcel.Workbooks(xm).Sheets(sdd).UsedRange.EntireColumn.rows.Count
             ' A full column's row count tells whether the sheet has 65536 rows or 1048576
             ' rows.
-            If bc < 65536 Then
+            If bc <= 65536 Then
                 chst3 = objExcel.Workbooks(xm).Sheets(sdd).Range(chst1 & "65536").End(3).Row  '获取最后一个非空白单元格的行号
             Else
                 chst3 = objExcel.Workbooks(xm).Sheets(sdd).Range(chst1 & "1048576").End(3).Row
@@ -133,14 +134,14 @@ Partial Public Class ChineseTextConverter
             chst1 = chst1 & "1"
         End If
 
-        ' With the same sheet no prefix is used, with another sheet "Sheet2!", and with
-        ' another workbook "'[Book2.xlsx]Sheet2'!".
+        ' With the same sheet or another sheet the prefix is "'Sheet2'!", and with another
+        ' workbook "'[Book2.xlsx]Sheet2'!".
         If sn = xm Then
             bc = ""
             If snn = sdd Then
-                abc = "" '处理同一个工作表的情况
+                abc = "'" & sdd & "'!" '处理同一个工作表的情况
             Else
-                abc = sdd & "!"
+                abc = "'" & sdd & "'!"
             End If
         Else
             bc = "'" & "[" & xm & "]"
@@ -227,7 +228,7 @@ Partial Public Class ChineseTextConverter
         ' matching row.
         rg = Split(YDZ_DD, "$")(1)
         rg = rg & "1"
-        xc = objExcel.Range(rg & ":" & YDZ_DD)
+        xc = 查找值的单元格.Parent.Range(rg & ":" & YDZ_DD)
         CounT = objExcel.WorksheetFunction.CountIf(xc, 查找值的单元格.Value)
 
         '--------------------------------------------------------------
@@ -247,7 +248,7 @@ Partial Public Class ChineseTextConverter
         chst3 = Split(chst2, "$")(2)
         If chst3 = "" Then
             bc = objExcel.Workbooks(wbk).Sheets(SN).UsedRange.EntireColumn.rows.Count
-            If bc < 65536 Then
+            If bc <= 65536 Then
                 chst3 = objExcel.Workbooks(wbk).Sheets(SN).Range(chst1 & "65536").End(3).Row  '获取最后一个非空白单元格的行号
             Else
                 chst3 = objExcel.Workbooks(wbk).Sheets(SN).Range(chst1 & "1048576").End(3).Row
@@ -257,9 +258,9 @@ Partial Public Class ChineseTextConverter
         If sdc = wbk Then
             bc = ""
             If sdd = SN Then
-                abc = "" '处理同一个工作表的情况
+                abc = "'" & SN & "'!" '处理同一个工作表的情况
             Else
-                abc = SN & "!"
+                abc = "'" & SN & "'!"
             End If
         Else
             bc = "'" & "[" & wbk & "]"

@@ -81,7 +81,7 @@ Partial Public Class ChineseTextConverter
             ' 1048576 as the bottom cell. End(3) from there gives the last filled row of the first
             ' column.
             vSPBD_last = App.Workbooks(vGZL3).Sheets(vGZL2).UsedRange.EntireColumn.rows.Count
-            If vSPBD_last < 65536 Then
+            If vSPBD_last <= 65536 Then
                 vSPBD_r2 = App.Workbooks(vGZL3).Sheets(vGZL2).Range(vSPBD_c1 & "65536").End(3).Row
             Else
                 vSPBD_r2 = App.Workbooks(vGZL3).Sheets(vGZL2).Range(vSPBD_c1 & "1048576").End(3).Row
@@ -92,9 +92,9 @@ Partial Public Class ChineseTextConverter
         If vGZL_Name2 = vGZL3 Then
             vTempStr1 = ""
             If vGZL = vGZL2 Then
-                vTempStr2 = ""
+                vTempStr2 = "'" & vGZL2 & "'!"
             Else
-                vTempStr2 = vGZL2 & "!"
+                vTempStr2 = "'" & vGZL2 & "'!"
             End If
         Else
             vTempStr1 = "'[" & vGZL3 & "]"
@@ -104,7 +104,7 @@ Partial Public Class ChineseTextConverter
         vSPB_dz = vTempStr1 & vTempStr2 & vSPBD_c1
 
         vSpaceB = 返回第几列的值
-        ' For "$A$2:$D$100" in the same sheet this builds "$A$2:D100".
+        ' For "$A$2:$D$100" on Sheet1 this builds "'Sheet1'!$A$2:D100".
         rngVR = App(vSPB_dz & ":" & vSPBD_r1 & vSPBD_r2)
 
         vV_Return = rngVR.Value
@@ -236,7 +236,7 @@ Partial Public Class ChineseTextConverter
         vSPBD_r2 = Split(vSPBD_c2, "$")(2)
         If vSPBD_r2 = "" Then
             vSPBD_last = App.Workbooks(vGZL3).Sheets(vGZL2).UsedRange.EntireColumn.rows.Count
-            If vSPBD_last < 65536 Then
+            If vSPBD_last <= 65536 Then
                 vSPBD_r2 = App.Workbooks(vGZL3).Sheets(vGZL2).Range(vSPBD_c1 & "65536").end(3).Row
             Else
                 vSPBD_r2 = App.Workbooks(vGZL3).Sheets(vGZL2).Range(vSPBD_c1 & "1048576").end(3).Row
@@ -246,9 +246,9 @@ Partial Public Class ChineseTextConverter
         If vGZL_Name2 = vGZL3 Then
             vTempStr1 = ""
             If vGZL = vGZL2 Then
-                vTempStr2 = ""
+                vTempStr2 = "'" & vGZL2 & "'!"
             Else
-                vTempStr2 = vGZL2 & "!"
+                vTempStr2 = "'" & vGZL2 & "'!"
             End If
         Else
             vTempStr1 = "'[" & vGZL3 & "]"
@@ -366,7 +366,7 @@ Partial Public Class ChineseTextConverter
         vSPBD_r2 = Split(vSPBD_c2, "$")(2)
         If vSPBD_r2 = "" Then
             vSPBD_last = App.Workbooks(vGZL3).Sheets(vGZL2).UsedRange.EntireColumn.rows.Count
-            If vSPBD_last < 65536 Then
+            If vSPBD_last <= 65536 Then
                 vSPBD_r2 = App.Workbooks(vGZL3).Sheets(vGZL2).Range(vSPBD_c1 & "65536").End(3).Row
             Else
                 vSPBD_r2 = App.Workbooks(vGZL3).Sheets(vGZL2).Range(vSPBD_c1 & "1048576").End(3).Row
@@ -376,9 +376,9 @@ Partial Public Class ChineseTextConverter
         If vGZL_Name2 = vGZL3 Then
             vTempStr1 = ""
             If vGZL = vGZL2 Then
-                vTempStr2 = ""
+                vTempStr2 = "'" & vGZL2 & "'!"
             Else
-                vTempStr2 = vGZL2 & "!"
+                vTempStr2 = "'" & vGZL2 & "'!"
             End If
         Else
             vTempStr1 = "'[" & vGZL3 & "]"

@@ -40,10 +40,10 @@ Partial Public Class ChineseTextConverter
             数串 = 求和单格.Value
             With 正则表达对象
                 .Global = True
-                ' The pattern needs at least two digits, so a lone digit falls through to the
-                ' single-digit pattern below. Only the first match in each cell is summed:
-                ' "ab12.5cd3" adds 12.5.
-                .Pattern = "\d+\.?\d+"
+                ' The pattern takes lone digits too; the single-digit pattern below runs only when
+                ' there is no digit. Only the first match in each cell is summed: "ab12.5cd3" adds
+                ' 12.5.
+                .Pattern = "\d+(\.\d+)?"
                 Matches = .Execute(数串)
             End With
             格值 = ""

@@ -49,7 +49,7 @@ Partial Public Class ChineseTextConverter
         If Trim(翻译的内容) = "" Then TranslateText = "" : Exit Function
         Dim XMLHTTP As Object, strRecord As String
         XMLHTTP = CreateObject("Msxml2.XMLHTTP")
-        XMLHTTP.Open("GET", "http://fanyi.youdao.com/translate?&i=" & 翻译的内容 & "&doctype=xml&version", False)
+        XMLHTTP.Open("GET", "http://fanyi.youdao.com/translate?&i=" & Uri.EscapeDataString(翻译的内容) & "&doctype=xml&version", False)
         XMLHTTP.send()
         strRecord = XMLHTTP.responseText
         ' This keeps the text after the last CDATA opener. The next line cuts it at the first
@@ -73,7 +73,7 @@ Partial Public Class ChineseTextConverter
         ''然后减去起征点，就是 应纳税所得额了
         应纳税所得额减去扣除基数 = 应纳税所得额 - 扣除基数
         If 应纳税所得额减去扣除基数 > 0 Then
-            Dim 最后个税 As Long, Excel应用 As Excel.Application
+            Dim 最后个税 As Long, Excel应用 As Object
             ' Each quick deduction makes adjacent brackets meet at their boundary: 3000 * 0.1 -
             ' 210 = 90 = 3000 * 0.03. With income 10000 and base 5000, the tax is 5000 * 0.1 - 210
             ' = 290.
@@ -95,7 +95,7 @@ Partial Public Class ChineseTextConverter
     Function ExtractDelimitedPart(ByVal 字符单元格 As Excel.Range, ByVal 分隔符 As String, Optional ByVal 返回第几个字符_0为最后一个 As Integer = 0) As String
         On Error Resume Next
         Dim 最大下标 As Integer
-        Dim Excel应用 As Excel.Application = GetObject(, "Excel.Application")
+        Dim Excel应用 As Object = GetObject(, "Excel.Application")
         最大下标 = UBound(Split(Excel应用.Trim(字符单元格), 分隔符))
         ' An index of 0, or one past the last part, returns the last part. Otherwise the index is
         ' 1-based, so "a-b-c" with 2 gives "b" and with 5 gives "c".

@@ -59,14 +59,16 @@ Public Class JobTests
     End Sub
 
     <Fact> Sub ChineseCurrency_both_ways()
-        Dim amounts = {12.35, 12.05, 12, 12.3, -12.35, 120000, 100000000}
-        Dim capitals = {"壹拾贰元叁角伍分", "壹拾贰元零伍分", "壹拾贰元整", "壹拾贰元叁角整", "负壹拾贰元叁角伍分", "壹拾贰万元整", "壹亿元整"}
+        Dim amounts = {12.35, 12.05, 12, 12.3, -12.35, 120000, 100000000, -120000}
+        Dim capitals = {"壹拾贰元叁角伍分", "壹拾贰元零伍分", "壹拾贰元整", "壹拾贰元叁角整", "负壹拾贰元叁角伍分", "壹拾贰万元整", "壹亿元整", "负壹拾贰万元整"}
         For i = 0 To amounts.Length - 1
             Sheet.Range("H1").Value = amounts(i)
             Assert.Equal(capitals(i), AddIn.ToChineseCurrency(Sheet.Range("H1")))
             Sheet.Range("H2").Value = capitals(i)
             Assert.Equal(amounts(i), CDbl(AddIn.FromChineseCurrency(Sheet.Range("H2"))), 6)
         Next
+        Sheet.Range("H1").Value = 12.996
+        Assert.Equal("壹拾叁元整", AddIn.ToChineseCurrency(Sheet.Range("H1")))
     End Sub
 
     <Fact> Sub Weekdays_and_months()
@@ -122,7 +124,9 @@ Public Class JobTests
     <Fact> Sub Lookups_read_a_table_on_another_sheet_or_workbook()
         Dim other = Excel.Workbooks.Add()
         other.Name = "Book2.xlsx"
-        For Each table In {Sheet.Parent.Sheets.Add(), other.Sheets(1)}
+        Dim spaced = Sheet.Parent.Sheets.Add()
+        spaced.Name = "Sheet 2"
+        For Each table In {spaced, other.Sheets(1)}
             Fill(table, "A1", "张三", "研发", 9000)
             Fill(table, "A2", "李四", "行政", 9100)
             Sheet.Activate()
@@ -131,6 +135,8 @@ Public Class JobTests
             Assert.Equal(9100, AddIn.fxTLOOK(Sheet.Range("H1:I1"), table.Range("$A$1:$C$2"), "C"))
             Assert.Equal("研发", AddIn.LookupFuzzyAllMatches(Sheet.Range("E1"), table.Range("$A$1:$C$2"), "2"))
             Assert.Equal("研发", AddIn.fxDGLOOK(Sheet.Range("E1"), table.Range("$A:$C"), "2", 1))
+            table.Activate()
+            Assert.Equal(9000, AddIn.fxDLOOK(Sheet.Range("E1"), table.Range("$A$1:$C$2"), "3"))
         Next
     End Sub
 
@@ -178,13 +184,14 @@ Public Class JobTests
         Assert.Equal("34", AddIn.ExtractTextSegment("ab12.5cd34ef", 0, 0))
         Assert.Equal("34", AddIn.ExtractTextSegment("ab12.5cd34ef", 0, 5))
         Assert.Equal("3", AddIn.ExtractTextSegment("第3名"))
+        Assert.Equal("3", AddIn.ExtractTextSegment("第3名得分98.5", 0, 1))
         Assert.Equal("cd", AddIn.ExtractTextSegment("ab12.5cd34ef", 1, 2))
         Assert.Equal("ef", AddIn.ExtractTextSegment("ab12.5cd34ef", 1, 0))
     End Sub
 
     <Fact> Sub SumExtractedNumbers_adds_the_first_number_of_each_cell()
-        Fill(Sheet, "H1", "ab12.5cd3", "第3名", "无")
-        Assert.Equal(15.5, AddIn.SumExtractedNumbers(Sheet.Range("H1:J1")))
+        Fill(Sheet, "H1", "ab12.5cd3", "第3名", "无", "3号楼12层")
+        Assert.Equal(18.5, AddIn.SumExtractedNumbers(Sheet.Range("H1:K1")))
     End Sub
 
     <Fact> Sub RankPersonalScore_counts_distinct_higher_scores()
@@ -219,6 +226,7 @@ Public Class JobTests
         Net.WebRequest.DefaultWebProxy = New Net.WebProxy("http://127.0.0.1:" & port)
         Try
             Assert.Equal("hello world", AddIn.TranslateText("你好 世界"))
+            Assert.Equal("sales & finance", AddIn.TranslateText("销售 & 财务"))
             Assert.Equal("", AddIn.TranslateText(" "))
         Finally
             Net.WebRequest.DefaultWebProxy = proxy

@@ -34,6 +34,7 @@ Public Class Application
         Get
             Dim sheet = ActiveSheetValue, bang = Cell1.LastIndexOf("!")
             If bang >= 0 Then
+                If Not Cell1.StartsWith("'") AndAlso Cell1.Substring(0, bang).Contains(" ") Then Throw New ArgumentException("A sheet name with spaces must be quoted: " & Cell1)
                 Dim prefix = Cell1.Substring(0, bang).Trim("'"c), book = sheet.Parent
                 If prefix.StartsWith("[") Then
                     book = Workbooks(prefix.Substring(1, prefix.IndexOf("]") - 1))
