@@ -17,7 +17,7 @@ Partial Public Class ChineseTextConverter
 
         Dim App As Excel.Application = GetObject(, "Excel.Application")
 
-        Dim libk As Long, lijs As Long
+        Dim i As Long, j As Long
         If _registrationState = "" Then
             Dim newkey As Microsoft.Win32.RegistryKey = My.Computer.Registry.CurrentUser
             Dim knls As Microsoft.Win32.RegistryKey = newkey.OpenSubKey("Software\\SCTDL")
@@ -27,89 +27,88 @@ Partial Public Class ChineseTextConverter
             _registrationState = "KK"
         End If
 
-        Dim vSpaceB, vV_Return As Object
+        Dim tableValues As Object
 
-        Dim LFX As Long, S_multiple As String, strLikeContent As String
+        Dim tableColumn As Long, lookupKey As String, rowKey As String
 
-        Dim vSPB, vSPB_dz As String, rngVR As Excel.Range
-        Dim iRow, iFound As Long
+        Dim keyColumns, tableStart As String, table As Excel.Range
+        Dim tableRow, columnOffset As Long
 
-        S_multiple = "" : strLikeContent = ""
-        vSPB = 查找值的单元格_多个.Columns.Count
+        lookupKey = "" : rowKey = ""
+        keyColumns = 查找值的单元格_多个.Columns.Count
 
 
-        Dim i_z_c As Excel.Range
+        Dim cell As Excel.Range
 
-        For Each i_z_c In 查找值的单元格_多个.Cells
-            S_multiple = S_multiple & i_z_c.Value
+        For Each cell In 查找值的单元格_多个.Cells
+            lookupKey = lookupKey & cell.Value
         Next
 
 
-        Dim vGZL As String, vGZL_Name2 As String
-        vGZL_Name2 = 查找值的单元格_多个.Parent.Parent.Name
-        vGZL = 查找值的单元格_多个.Parent.Name
+        Dim lookupSheet As String, lookupBook As String
+        lookupBook = 查找值的单元格_多个.Parent.Parent.Name
+        lookupSheet = 查找值的单元格_多个.Parent.Name
 
-        Dim vSPBD As String : vSPBD = 查找的区域范围.Address()
-        Dim vGZL2 As String
-
-
-        vGZL2 = 查找的区域范围.Parent.Name
-
-        Dim vGZL3 As String
-        vGZL3 = 查找的区域范围.Parent.Parent.Name
+        Dim tableAddress As String : tableAddress = 查找的区域范围.Address()
+        Dim tableSheet As String
 
 
-        Dim vSPBD_c1 As String, vSPBD_c2 As String
-        Dim vSPBD_r1 As String, vSPBD_r2 As String, _
-            vSPBD_last As String
+        tableSheet = 查找的区域范围.Parent.Name
+
+        Dim tableBook As String
+        tableBook = 查找的区域范围.Parent.Parent.Name
 
 
-        Dim vTempStr1 As String, vTempStr2 As String
+        Dim firstCell As String, lastCell As String
+        Dim lastColumn As String, lastRow As String, _
+            sheetRows As String
 
-        ' For "$A$2:$D$100", c1 = "$A$2" and c2 = "$D$100". Splitting c2 on "$" gives "", "D",
-        ' "100", so r1 holds the column letter "D" and r2 holds the row "100".
-        vSPBD_c1 = Split(vSPBD, ":")(0)
-        vSPBD_c2 = Split(vSPBD, ":")(1)
-        vSPBD_r1 = Split(vSPBD_c2, "$")(1)
+
+        Dim bookPrefix As String, sheetPrefix As String
+
+        ' For "$A$2:$D$100", firstCell is "$A$2" and lastCell "$D$100". Splitting lastCell on "$"
+        ' gives "", "D", "100", so lastColumn holds "D" and lastRow holds "100".
+        firstCell = Split(tableAddress, ":")(0)
+        lastCell = Split(tableAddress, ":")(1)
+        lastColumn = Split(lastCell, "$")(1)
 
         ' A whole-column reference such as "$A:$D" has no row part, so this index fails, the
-        ' assignment is skipped under On Error Resume Next, and vSPBD_r2 stays empty. That sends
+        ' assignment is skipped under On Error Resume Next, and lastRow stays empty. That sends
         ' whole-column tables into the branch below.
-        vSPBD_r2 = Split(vSPBD_c2, "$")(2)
-        If vSPBD_r2 = "" Then
+        lastRow = Split(lastCell, "$")(2)
+        If lastRow = "" Then
             ' An entire column's row count is the sheet's row limit, so this picks 65536 or
             ' 1048576 as the bottom cell. End(3) from there gives the last filled row of the first
             ' column.
-            vSPBD_last = App.Workbooks(vGZL3).Sheets(vGZL2).UsedRange.EntireColumn.rows.Count
-            If vSPBD_last <= 65536 Then
-                vSPBD_r2 = App.Workbooks(vGZL3).Sheets(vGZL2).Range(vSPBD_c1 & "65536").End(3).Row
+            sheetRows = App.Workbooks(tableBook).Sheets(tableSheet).UsedRange.EntireColumn.rows.Count
+            If sheetRows <= 65536 Then
+                lastRow = App.Workbooks(tableBook).Sheets(tableSheet).Range(firstCell & "65536").End(3).Row
             Else
-                vSPBD_r2 = App.Workbooks(vGZL3).Sheets(vGZL2).Range(vSPBD_c1 & "1048576").End(3).Row
+                lastRow = App.Workbooks(tableBook).Sheets(tableSheet).Range(firstCell & "1048576").End(3).Row
             End If
             ' "$A" becomes "$A1", so a whole-column table starts at row 1.
-            vSPBD_c1 = vSPBD_c1 & "1"
+            firstCell = firstCell & "1"
         End If
-        If vGZL_Name2 = vGZL3 Then
-            vTempStr1 = ""
-            If vGZL = vGZL2 Then
-                vTempStr2 = "'" & vGZL2 & "'!"
+        If lookupBook = tableBook Then
+            bookPrefix = ""
+            If lookupSheet = tableSheet Then
+                sheetPrefix = "'" & tableSheet & "'!"
             Else
-                vTempStr2 = "'" & vGZL2 & "'!"
+                sheetPrefix = "'" & tableSheet & "'!"
             End If
         Else
-            vTempStr1 = "'[" & vGZL3 & "]"
-            vTempStr2 = vGZL2 & "'!"
+            bookPrefix = "'[" & tableBook & "]"
+            sheetPrefix = tableSheet & "'!"
         End If
 
-        vSPB_dz = vTempStr1 & vTempStr2 & vSPBD_c1
+        tableStart = bookPrefix & sheetPrefix & firstCell
 
-        vSpaceB = 返回第几列的值
         ' For "$A$2:$D$100" on Sheet1 this builds "'Sheet1'!$A$2:D100".
-        rngVR = App(vSPB_dz & ":" & vSPBD_r1 & vSPBD_r2)
+        table = App(tableStart & ":" & lastColumn & lastRow)
 
-        vV_Return = rngVR.Value
-        iRow = rngVR.Row
-        LFX = rngVR.Column
+        tableValues = table.Value
+        tableRow = table.Row
+        tableColumn = table.Column
 
         ' "KK" means unregistered. Lookup cells below row 50 then get the notice instead of a
         ' result.
@@ -117,44 +116,44 @@ Partial Public Class ChineseTextConverter
             fxTLOOK = "【未注册】50行内有效"
         Else
 
-            For libk = 1 To UBound(vV_Return)
-                For lijs = 1 To CLng(vSPB)
-                    strLikeContent = strLikeContent & vV_Return(libk, lijs)
-                Next lijs
+            For i = 1 To UBound(tableValues)
+                For j = 1 To CLng(keyColumns)
+                    rowKey = rowKey & tableValues(i, j)
+                Next j
 
 
-                If strLikeContent = S_multiple Then
+                If rowKey = lookupKey Then
 
 
 
                     ' A numeric column counts from the table's first column. 1 and 0 both give
                     ' that column, 3 gives two columns to the right, and negative values are used
                     ' unchanged.
-                    If IsNumeric(vSpaceB) Then
-                        iFound = CLng(vSpaceB)
-                        If iFound > 0 Then
-                            iFound = iFound - 1
+                    If IsNumeric(返回第几列的值) Then
+                        columnOffset = CLng(返回第几列的值)
+                        If columnOffset > 0 Then
+                            columnOffset = columnOffset - 1
                         End If
 
-                        fxTLOOK = rngVR.Parent.Cells(libk + iRow - 1, LFX + iFound).Value
+                        fxTLOOK = table.Parent.Cells(i + tableRow - 1, tableColumn + columnOffset).Value
                     Else
                         ' A non-numeric column is passed to Cells as a column letter such as "C".
-                        fxTLOOK = rngVR.Parent.Cells(libk + iRow - 1, vSpaceB).Value
+                        fxTLOOK = table.Parent.Cells(i + tableRow - 1, 返回第几列的值).Value
                     End If
 
 
                     ' Only the first matching row is returned.
                     Exit For
                 Else
-                    strLikeContent = ""
+                    rowKey = ""
                 End If
 
 
-            Next libk
+            Next i
         End If
-        ' After a full loop with no match, libk is UBound + 1, so the result becomes "". After
-        ' Exit For, or on the unregistered path where libk stays 0, the result is kept.
-        If libk > UBound(vV_Return) Then
+        ' After a full loop with no match, i is UBound + 1, so the result becomes "". After
+        ' Exit For, or on the unregistered path where i stays 0, the result is kept.
+        If i > UBound(tableValues) Then
             fxTLOOK = ""
         End If
 
@@ -165,7 +164,7 @@ Partial Public Class ChineseTextConverter
         On Error Resume Next
 
         Dim App As Excel.Application = GetObject(, "Excel.Application")
-        Dim libk As Long
+        Dim i As Long
         If _registrationState = "" Then
             Dim newkey As Microsoft.Win32.RegistryKey = My.Computer.Registry.CurrentUser
             Dim knls As Microsoft.Win32.RegistryKey = newkey.OpenSubKey("Software\\SCTDL")
@@ -175,95 +174,94 @@ Partial Public Class ChineseTextConverter
             _registrationState = "KK"
         End If
 
-        Dim vSpaceB, vV_Return As Object
+        Dim tableValues As Object
 
-        Dim LFX As Long, S_multiple As String, strLikeContent As String
+        Dim tableColumn As Long, pattern As String, results As String
 
-        Dim vGZB, vSPB_dz As String, rngVR As Excel.Range
+        Dim matchValue, tableStart As String, table As Excel.Range
 
-        Dim iRow, iFound As Long
+        Dim tableRow, columnOffset As Long
 
-        strLikeContent = ""
-        Dim rngJG As Excel.Range
-        Dim vQd_r_str As String
-        Dim S_multiple_like As String, tempC As Integer
-        Dim CountLarge As Long
+        results = ""
+        Dim cellsAbove As Excel.Range
+        Dim columnTop As String
+        Dim starredPattern As String, c As Integer
+        Dim occurrence As Long
 
         ' Mode 0 still uses Like, so *, ?, # and [ in the lookup value act as wildcards.
         If _0精确匹配1模糊匹配 = 0 Then
-            S_multiple = 查找值的单元格.Value
+            pattern = 查找值的单元格.Value
         Else
-            S_multiple = 查找值的单元格.Value
-            S_multiple_like = ""
+            pattern = 查找值的单元格.Value
+            starredPattern = ""
             ' "abc" becomes "a*b*c*" and is trimmed to "a*b*c". It matches text starting with a,
             ' ending with c, with b somewhere between.
-            For tempC = 1 To Len(S_multiple)
-                S_multiple_like = S_multiple_like & Mid(S_multiple, tempC, 1) & "*"
+            For c = 1 To Len(pattern)
+                starredPattern = starredPattern & Mid(pattern, c, 1) & "*"
             Next
-            S_multiple = Left(S_multiple_like, Len(S_multiple_like) - 1)
+            pattern = Left(starredPattern, Len(starredPattern) - 1)
         End If
-        Dim vSPJG As String
-        vSPJG = 查找值的单元格.Address()
-        vQd_r_str = Split(vSPJG, "$")(1) & "1"
-        rngJG = App(vQd_r_str & ":" & vSPJG)
+        Dim lookupAddress As String
+        lookupAddress = 查找值的单元格.Address()
+        columnTop = Split(lookupAddress, "$")(1) & "1"
+        cellsAbove = App(columnTop & ":" & lookupAddress)
 
-        CountLarge = App.Application.WorksheetFunction.CountIf(rngJG, 查找值的单元格)
-        Dim vGZL As String, vGZL_Name2 As String
-        vGZL_Name2 = 查找值的单元格.Parent.Parent.Name
-        vGZL = 查找值的单元格.Parent.Name
+        occurrence = App.Application.WorksheetFunction.CountIf(cellsAbove, 查找值的单元格)
+        Dim lookupSheet As String, lookupBook As String
+        lookupBook = 查找值的单元格.Parent.Parent.Name
+        lookupSheet = 查找值的单元格.Parent.Name
 
-        Dim vSPBD As String : vSPBD = 查找的区域范围.Address()
-        Dim vGZL2 As String
-
-
-        vGZL2 = 查找的区域范围.Parent.Name
-
-        Dim vGZL3 As String
-        vGZL3 = 查找的区域范围.Parent.Parent.Name
+        Dim tableAddress As String : tableAddress = 查找的区域范围.Address()
+        Dim tableSheet As String
 
 
-        Dim vSPBD_c1 As String, vSPBD_c2 As String
-        Dim vSPBD_r1 As String, vSPBD_r2 As String, _
-            vSPBD_last As String
+        tableSheet = 查找的区域范围.Parent.Name
+
+        Dim tableBook As String
+        tableBook = 查找的区域范围.Parent.Parent.Name
 
 
-        Dim vTempStr1 As String, vTempStr2 As String
+        Dim firstCell As String, lastCell As String
+        Dim lastColumn As String, lastRow As String, _
+            sheetRows As String
 
-        vSPBD_c1 = Split(vSPBD, ":")(0)
-        vSPBD_c2 = Split(vSPBD, ":")(1)
-        vSPBD_r1 = Split(vSPBD_c2, "$")(1)
 
-        vSPBD_r2 = Split(vSPBD_c2, "$")(2)
-        If vSPBD_r2 = "" Then
-            vSPBD_last = App.Workbooks(vGZL3).Sheets(vGZL2).UsedRange.EntireColumn.rows.Count
-            If vSPBD_last <= 65536 Then
-                vSPBD_r2 = App.Workbooks(vGZL3).Sheets(vGZL2).Range(vSPBD_c1 & "65536").end(3).Row
+        Dim bookPrefix As String, sheetPrefix As String
+
+        firstCell = Split(tableAddress, ":")(0)
+        lastCell = Split(tableAddress, ":")(1)
+        lastColumn = Split(lastCell, "$")(1)
+
+        lastRow = Split(lastCell, "$")(2)
+        If lastRow = "" Then
+            sheetRows = App.Workbooks(tableBook).Sheets(tableSheet).UsedRange.EntireColumn.rows.Count
+            If sheetRows <= 65536 Then
+                lastRow = App.Workbooks(tableBook).Sheets(tableSheet).Range(firstCell & "65536").end(3).Row
             Else
-                vSPBD_r2 = App.Workbooks(vGZL3).Sheets(vGZL2).Range(vSPBD_c1 & "1048576").end(3).Row
+                lastRow = App.Workbooks(tableBook).Sheets(tableSheet).Range(firstCell & "1048576").end(3).Row
             End If
-            vSPBD_c1 = vSPBD_c1 & "1"
+            firstCell = firstCell & "1"
         End If
-        If vGZL_Name2 = vGZL3 Then
-            vTempStr1 = ""
-            If vGZL = vGZL2 Then
-                vTempStr2 = "'" & vGZL2 & "'!"
+        If lookupBook = tableBook Then
+            bookPrefix = ""
+            If lookupSheet = tableSheet Then
+                sheetPrefix = "'" & tableSheet & "'!"
             Else
-                vTempStr2 = "'" & vGZL2 & "'!"
+                sheetPrefix = "'" & tableSheet & "'!"
             End If
         Else
-            vTempStr1 = "'[" & vGZL3 & "]"
-            vTempStr2 = vGZL2 & "'!"
+            bookPrefix = "'[" & tableBook & "]"
+            sheetPrefix = tableSheet & "'!"
         End If
 
-        vSPB_dz = vTempStr1 & vTempStr2 & vSPBD_c1
+        tableStart = bookPrefix & sheetPrefix & firstCell
 
-        vSpaceB = 返回第几列的值
-        rngVR = App(vSPB_dz & ":" & vSPBD_r1 & vSPBD_r2)
+        table = App(tableStart & ":" & lastColumn & lastRow)
 
-        vV_Return = rngVR.Value
+        tableValues = table.Value
 
-        iRow = rngVR.Row
-        LFX = rngVR.Column
+        tableRow = table.Row
+        tableColumn = table.Column
 
         ' Unlike the other two functions, this returns at once when unregistered.
         If _registrationState = "KK" And 查找值的单元格.Row > 50 Then
@@ -272,32 +270,32 @@ Partial Public Class ChineseTextConverter
         End If
 
 
-        For libk = 1 To UBound(vV_Return)
+        For i = 1 To UBound(tableValues)
 
 
             ' Only the table's first column is tested.
-            If vV_Return(libk, 1) Like S_multiple Then
-                If IsNumeric(vSpaceB) Then
-                    iFound = CLng(vSpaceB)
-                    If iFound > 0 Then
-                        iFound = iFound - 1
+            If tableValues(i, 1) Like pattern Then
+                If IsNumeric(返回第几列的值) Then
+                    columnOffset = CLng(返回第几列的值)
+                    If columnOffset > 0 Then
+                        columnOffset = columnOffset - 1
                     End If
 
-                    vGZB = rngVR.Parent.Cells(libk + iRow - 1, LFX + iFound).Value
+                    matchValue = table.Parent.Cells(i + tableRow - 1, tableColumn + columnOffset).Value
                 Else
-                    vGZB = rngVR.Parent.Cells(libk + iRow - 1, vSpaceB).Value
+                    matchValue = table.Parent.Cells(i + tableRow - 1, 返回第几列的值).Value
                 End If
 
                 ' Every match is appended after a full-width comma. Right drops the leading one,
                 ' so matches "x" and "y" give "x，y".
-                strLikeContent = strLikeContent & "，" & vGZB
+                results = results & "，" & matchValue
 
             End If
-        Next libk
+        Next i
 
-        If strLikeContent <> "" Then
-            LookupFuzzyAllMatches = Right(strLikeContent, Len(strLikeContent) - 1)
-            strLikeContent = ""
+        If results <> "" Then
+            LookupFuzzyAllMatches = Right(results, Len(results) - 1)
+            results = ""
         Else
             LookupFuzzyAllMatches = ""
         End If
@@ -310,7 +308,7 @@ Partial Public Class ChineseTextConverter
 
         Dim App As Excel.Application = GetObject(, "Excel.Application")
 
-        Dim libk As Long
+        Dim i As Long
         If _registrationState = "" Then
             Dim newkey As Microsoft.Win32.RegistryKey = My.Computer.Registry.CurrentUser
             Dim knls As Microsoft.Win32.RegistryKey = newkey.OpenSubKey("Software\\SCTDL")
@@ -320,112 +318,109 @@ Partial Public Class ChineseTextConverter
             _registrationState = "KK"
         End If
 
-        Dim vSpaceB, vV_Return As Object
+        Dim tableValues As Object
 
-        Dim LFX As Long, S_multiple As String
+        Dim tableColumn As Long, pattern As String
 
-        Dim vSPB_dz As String, rngVR As Excel.Range
-        Dim iRow, iFound As Long
-        Dim nthTarget As Long
+        Dim tableStart As String, table As Excel.Range
+        Dim tableRow, columnOffset As Long
 
-        S_multiple = 查找值的单元格.Value
+        pattern = 查找值的单元格.Value
 
-        Dim vSPJG As String, vSPJG_Name As String
-        vSPJG = 查找值的单元格.Address()
-        vSPJG_Name = Split(vSPJG, "$")(1) & "1"
-        Dim rngCZG As Excel.Range
-        rngCZG = App(vSPJG_Name & ":" & vSPJG)
-        nthTarget = 返回第几个值
+        Dim lookupAddress As String, columnTop As String
+        lookupAddress = 查找值的单元格.Address()
+        columnTop = Split(lookupAddress, "$")(1) & "1"
+        Dim cellsAbove As Excel.Range
+        cellsAbove = App(columnTop & ":" & lookupAddress)
 
-        Dim vGZL As String, vGZL_Name2 As String
-        Dim multipleC As Long
-        vGZL_Name2 = 查找值的单元格.Parent.Parent.Name
-        vGZL = 查找值的单元格.Parent.Name
+        Dim lookupSheet As String, lookupBook As String
+        Dim matchCount As Long
+        lookupBook = 查找值的单元格.Parent.Parent.Name
+        lookupSheet = 查找值的单元格.Parent.Name
 
-        Dim vSPBD As String : vSPBD = 查找的区域范围.Address()
-        Dim vGZL2 As String
+        Dim tableAddress As String : tableAddress = 查找的区域范围.Address()
+        Dim tableSheet As String
 
 
-        vGZL2 = 查找的区域范围.Parent.Name
+        tableSheet = 查找的区域范围.Parent.Name
 
-        Dim vGZL3 As String
-        vGZL3 = 查找的区域范围.Parent.Parent.Name
-
-
-        Dim vSPBD_c1 As String, vSPBD_c2 As String
-        Dim vSPBD_r1 As String, vSPBD_r2 As String, _
-            vSPBD_last As String
+        Dim tableBook As String
+        tableBook = 查找的区域范围.Parent.Parent.Name
 
 
-        Dim vTempStr1 As String, vTempStr2 As String
+        Dim firstCell As String, lastCell As String
+        Dim lastColumn As String, lastRow As String, _
+            sheetRows As String
 
-        vSPBD_c1 = Split(vSPBD, ":")(0)
-        vSPBD_c2 = Split(vSPBD, ":")(1)
-        vSPBD_r1 = Split(vSPBD_c2, "$")(1)
 
-        vSPBD_r2 = Split(vSPBD_c2, "$")(2)
-        If vSPBD_r2 = "" Then
-            vSPBD_last = App.Workbooks(vGZL3).Sheets(vGZL2).UsedRange.EntireColumn.rows.Count
-            If vSPBD_last <= 65536 Then
-                vSPBD_r2 = App.Workbooks(vGZL3).Sheets(vGZL2).Range(vSPBD_c1 & "65536").End(3).Row
+        Dim bookPrefix As String, sheetPrefix As String
+
+        firstCell = Split(tableAddress, ":")(0)
+        lastCell = Split(tableAddress, ":")(1)
+        lastColumn = Split(lastCell, "$")(1)
+
+        lastRow = Split(lastCell, "$")(2)
+        If lastRow = "" Then
+            sheetRows = App.Workbooks(tableBook).Sheets(tableSheet).UsedRange.EntireColumn.rows.Count
+            If sheetRows <= 65536 Then
+                lastRow = App.Workbooks(tableBook).Sheets(tableSheet).Range(firstCell & "65536").End(3).Row
             Else
-                vSPBD_r2 = App.Workbooks(vGZL3).Sheets(vGZL2).Range(vSPBD_c1 & "1048576").End(3).Row
+                lastRow = App.Workbooks(tableBook).Sheets(tableSheet).Range(firstCell & "1048576").End(3).Row
             End If
-            vSPBD_c1 = vSPBD_c1 & "1"
+            firstCell = firstCell & "1"
         End If
-        If vGZL_Name2 = vGZL3 Then
-            vTempStr1 = ""
-            If vGZL = vGZL2 Then
-                vTempStr2 = "'" & vGZL2 & "'!"
+        If lookupBook = tableBook Then
+            bookPrefix = ""
+            If lookupSheet = tableSheet Then
+                sheetPrefix = "'" & tableSheet & "'!"
             Else
-                vTempStr2 = "'" & vGZL2 & "'!"
+                sheetPrefix = "'" & tableSheet & "'!"
             End If
         Else
-            vTempStr1 = "'[" & vGZL3 & "]"
-            vTempStr2 = vGZL2 & "'!"
+            bookPrefix = "'[" & tableBook & "]"
+            sheetPrefix = tableSheet & "'!"
         End If
 
-        vSPB_dz = vTempStr1 & vTempStr2 & vSPBD_c1
+        tableStart = bookPrefix & sheetPrefix & firstCell
 
-        vSpaceB = 返回第几列的值
-        rngVR = App(vSPB_dz & ":" & vSPBD_r1 & vSPBD_r2)
+        table = App(tableStart & ":" & lastColumn & lastRow)
 
-        vV_Return = rngVR.Value
-        iRow = rngVR.Row
-        LFX = rngVR.Column
+        tableValues = table.Value
+        tableRow = table.Row
+        tableColumn = table.Column
 
         If _registrationState = "KK" And 查找值的单元格.Row > 50 Then
             fxDGLOOK = "【未注册】50行内有效"
         Else
 
-            For libk = 1 To UBound(vV_Return)
+            For i = 1 To UBound(tableValues)
                 ' Like with Option Compare Text acts as case-insensitive equality unless the
                 ' lookup value holds wildcards.
-                If vV_Return(libk, 1) Like S_multiple Then
+                If tableValues(i, 1) Like pattern Then
 
                     ' The count starts at 0, so an n of 1 returns the first match. An n of zero, a
                     ' negative n or an n above the match count leaves the result "".
-                    multipleC = multipleC + 1
-                    If multipleC = nthTarget Then
+                    matchCount = matchCount + 1
+                    If matchCount = 返回第几个值 Then
 
-                        If IsNumeric(vSpaceB) Then
-                            iFound = CLng(vSpaceB)
-                            If iFound > 0 Then
-                                iFound = iFound - 1
+                        If IsNumeric(返回第几列的值) Then
+                            columnOffset = CLng(返回第几列的值)
+                            If columnOffset > 0 Then
+                                columnOffset = columnOffset - 1
                             End If
 
-                            fxDGLOOK = rngVR.Parent.Cells(libk + iRow - 1, LFX + iFound).Value
+                            fxDGLOOK = table.Parent.Cells(i + tableRow - 1, tableColumn + columnOffset).Value
                         Else
-                            fxDGLOOK = rngVR.Parent.Cells(libk + iRow - 1, vSpaceB).Value
+                            fxDGLOOK = table.Parent.Cells(i + tableRow - 1, 返回第几列的值).Value
                         End If
 
                         Exit For
 
                     End If
                 End If
-            Next libk
+            Next i
         End If
-        If libk > UBound(vV_Return) Then
+        If i > UBound(tableValues) Then
             fxDGLOOK = ""
         End If
 
