@@ -6,8 +6,7 @@ Partial Public Class ChineseTextConverter
 
     Public Function LookupRegion(身份证号 As Excel.Range, Optional ByVal _0省市县_1省_2市_3县 As Integer = 0) As String
         On Error Resume Next
-        Dim chah As String, kah As Long
-        Dim xh As Integer
+        Dim areaCode As String, excelVersion As Long
         Dim mfID As Microsoft.Win32.RegistryKey = My.Computer.Registry.CurrentUser
         Dim key As Microsoft.Win32.RegistryKey
         Dim hreg As String
@@ -26,8 +25,7 @@ Partial Public Class ChineseTextConverter
         ' "KK" marks an unregistered copy, and every function compares against it.
         If _registrationState = "" Then _registrationState = "KK"
 
-        chah = Left(身份证号.Value, 6)
-        xh = _0省市县_1省_2市_3县
+        areaCode = Left(身份证号.Value, 6)
         ' For unregistered copies, rows past 50 get the notice text and the database is never
         ' opened.
         If _registrationState = "KK" And 身份证号.Row > 50 Then
@@ -36,60 +34,60 @@ Partial Public Class ChineseTextConverter
         Else
 
             Dim objExcel As Excel.Application, sReturn As String
-            Dim b As Object
+            Dim connection As Object
             objExcel = GetObject(, "Excel.Application")
-            kah = objExcel.Application.Version
+            excelVersion = objExcel.Application.Version
             sReturn = ""
-            b = CreateObject("adodb.connection", "")
-            Dim ka As Object
-            ka = CreateObject("ADODB.recordset", "")
+            connection = CreateObject("adodb.connection", "")
+            Dim recordset As Object
+            recordset = CreateObject("ADODB.recordset", "")
             ' Versions above 12 open the database with the ACE 12.0 provider and older ones
             ' with Jet 4.0. Both paths append "sf.mdb" directly to hreg, so hreg must end with
             ' a path separator.
-            If kah > 12 Then
-                b.Open("provider=Microsoft.ACE.OLEDB.12.0;data source=" & hreg & "sf.mdb;Persist Security Info=False;Jet OLEDB:Database Password=YOUR_DATABASE_PASSWORD")
+            If excelVersion > 12 Then
+                connection.Open("provider=Microsoft.ACE.OLEDB.12.0;data source=" & hreg & "sf.mdb;Persist Security Info=False;Jet OLEDB:Database Password=YOUR_DATABASE_PASSWORD")
             Else
-                b.Open("provider=Microsoft.jet.OLEDB.4.0;data source=" & hreg & "sf.mdb;Persist Security Info=False;Jet OLEDB:Database Password=YOUR_DATABASE_PASSWORD")
+                connection.Open("provider=Microsoft.jet.OLEDB.4.0;data source=" & hreg & "sf.mdb;Persist Security Info=False;Jet OLEDB:Database Password=YOUR_DATABASE_PASSWORD")
             End If
-            Dim sh As Long
+            Dim areaNumber As Long
             ' The area code is compared as a number, so the first six characters must be
             ' digits.
-            sh = CLng(chah)
-            ka.Open("select *  from dz where 区号=" & sh & "", b, 1, 3)
+            areaNumber = CLng(areaCode)
+            recordset.Open("select *  from dz where 区号=" & areaNumber & "", connection, 1, 3)
 
             ' 0 gives the full address, 1 the province, 2 the city and 3 the county. Any other
             ' value returns an empty string.
-            If xh = 0 Then
-                sReturn = ka.Fields("地址").value
-            ElseIf xh = 1 Then
-                sReturn = ka.Fields("省份").value
-            ElseIf xh = 2 Then
-                sReturn = ka.Fields("市区").value
-            ElseIf xh = 3 Then
-                sReturn = ka.Fields("乡镇").value
+            If _0省市县_1省_2市_3县 = 0 Then
+                sReturn = recordset.Fields("地址").value
+            ElseIf _0省市县_1省_2市_3县 = 1 Then
+                sReturn = recordset.Fields("省份").value
+            ElseIf _0省市县_1省_2市_3县 = 2 Then
+                sReturn = recordset.Fields("市区").value
+            ElseIf _0省市县_1省_2市_3县 = 3 Then
+                sReturn = recordset.Fields("乡镇").value
             End If
 
             LookupRegion = sReturn
             ' Each call opens and closes its own connection, so every cell using the function
             ' pays for one connection.
-            ka.Close()
-            b.Close()
-            ka = Nothing
-            b = Nothing
+            recordset.Close()
+            connection.Close()
+            recordset = Nothing
+            connection = Nothing
         End If
     End Function
 
     Public Function fxNLOOK(查找的内容 As Excel.Range, 查找的区域范围 As Excel.Range, 返回第几列的值 As String) As Object
         On Error Resume Next    '局部错误跳转语句
 
-        Dim sn As String, snn As String, xm As String
+        Dim lookupBook As String, lookupSheet As String, tableBook As String
         Dim key As Microsoft.Win32.RegistryKey
 
-        Dim xc As Excel.Range, gg As Excel.Range
+        Dim keyColumn As Excel.Range, resultCells As Excel.Range
 
-        Dim hc As Long
-        Dim Col_A As Long, Col_N As Object
-        Dim rg As String
+        Dim tableRow As Long
+        Dim tableColumn As Long
+        Dim tableStart As String
 
         If _registrationState = "" Then
             key = My.Computer.Registry.CurrentUser.OpenSubKey("Software\\SCTDL")
@@ -101,88 +99,86 @@ Partial Public Class ChineseTextConverter
         '读取工作簿和表名
         Dim objExcel As Excel.Application
         objExcel = GetObject(, "Excel.Application")
-        sn = 查找的内容.Parent.Parent.Name
-        snn = 查找的内容.Parent.Name
+        lookupBook = 查找的内容.Parent.Parent.Name
+        lookupSheet = 查找的内容.Parent.Name
 
         '处理跨表的情况
 
-        rg = 查找的区域范围.Address
-        Dim sdd As String
-        sdd = 查找的区域范围.Parent.Name
-        xm = 查找的区域范围.Parent.Parent.Name
-        Dim chst3 As String
-        Dim chst1 As String, chst2 As String, st9 As String
-        Dim abc As String, bcd As String, bb1 As String, bc As String
-        chst1 = Split(查找的区域范围.Address, ":")(0)  '左上角取得字符串
-        chst2 = Split(查找的区域范围.Address, ":")(1) '右下角
+        Dim tableSheet As String
+        tableSheet = 查找的区域范围.Parent.Name
+        tableBook = 查找的区域范围.Parent.Parent.Name
+        Dim lastRow As String
+        Dim firstCell As String, lastCell As String, resultColumn As String
+        Dim sheetPrefix As String, resultStart As String, firstColumn As String, bookPrefix As String, sheetRows As String
+        firstCell = Split(查找的区域范围.Address, ":")(0)  '左上角取得字符串
+        lastCell = Split(查找的区域范围.Address, ":")(1) '右下角
 
-        bb1 = Split(chst1, "$")(1)
+        firstColumn = Split(firstCell, "$")(1)
 
-        chst3 = Split(chst2, "$")(2)
-        ' A whole-column address such as $A:$C has no row part, so chst3 stays empty. The last
+        lastRow = Split(lastCell, "$")(2)
+        ' A whole-column address such as $A:$C has no row part, so lastRow stays empty. The last
         ' row then comes from End(3), which is xlUp, run from the sheet's bottom row in the
         ' first column.
-        If chst3 = "" Then
-            bc = objExcel.Workbooks(xm).Sheets(sdd).UsedRange.EntireColumn.rows.Count
+        If lastRow = "" Then
+            sheetRows = objExcel.Workbooks(tableBook).Sheets(tableSheet).UsedRange.EntireColumn.rows.Count
             ' A full column's row count tells whether the sheet has 65536 rows or 1048576
             ' rows.
-            If bc <= 65536 Then
-                chst3 = objExcel.Workbooks(xm).Sheets(sdd).Range(chst1 & "65536").End(3).Row  '获取最后一个非空白单元格的行号
+            If sheetRows <= 65536 Then
+                lastRow = objExcel.Workbooks(tableBook).Sheets(tableSheet).Range(firstCell & "65536").End(3).Row  '获取最后一个非空白单元格的行号
             Else
-                chst3 = objExcel.Workbooks(xm).Sheets(sdd).Range(chst1 & "1048576").End(3).Row
+                lastRow = objExcel.Workbooks(tableBook).Sheets(tableSheet).Range(firstCell & "1048576").End(3).Row
             End If
-            chst1 = chst1 & "1"
+            firstCell = firstCell & "1"
         End If
 
         ' With the same sheet or another sheet the prefix is "'Sheet2'!", and with another
         ' workbook "'[Book2.xlsx]Sheet2'!".
-        If sn = xm Then
-            bc = ""
-            If snn = sdd Then
-                abc = "'" & sdd & "'!" '处理同一个工作表的情况
+        If lookupBook = tableBook Then
+            bookPrefix = ""
+            If lookupSheet = tableSheet Then
+                sheetPrefix = "'" & tableSheet & "'!" '处理同一个工作表的情况
             Else
-                abc = "'" & sdd & "'!"
+                sheetPrefix = "'" & tableSheet & "'!"
             End If
         Else
-            bc = "'" & "[" & xm & "]"
-            abc = sdd & "'!"
+            bookPrefix = "'" & "[" & tableBook & "]"
+            sheetPrefix = tableSheet & "'!"
         End If
-        rg = bc & abc & chst1
+        tableStart = bookPrefix & sheetPrefix & firstCell
 
-        xc = objExcel.Range(rg & ":" & bb1 & chst3)
-        hc = xc.Row
-        Col_A = xc.Column
-        Dim l As Long
-        Col_N = 返回第几列的值
-        If IsNumeric(Col_N) Then
+        keyColumn = objExcel.Range(tableStart & ":" & firstColumn & lastRow)
+        tableRow = keyColumn.Row
+        tableColumn = keyColumn.Column
+        Dim columnOffset As Long
+        If IsNumeric(返回第几列的值) Then
 
-            l = Col_N - 1
+            columnOffset = 返回第几列的值 - 1
             ' A numeric column is counted from the range's first column. A range starting at C
             ' with 3 gives column E.
-            st9 = Split(objExcel.Cells(hc, Col_A + l).Address, "$")(1)
+            resultColumn = Split(objExcel.Cells(tableRow, tableColumn + columnOffset).Address, "$")(1)
         Else
-            st9 = Split(objExcel.Cells(hc, 返回第几列的值).Address, "$")(1)
+            resultColumn = Split(objExcel.Cells(tableRow, 返回第几列的值).Address, "$")(1)
         End If
 
 
-        bcd = bc & abc & st9 & CStr(hc)
-        gg = objExcel.Range(bcd & ":" & st9 & chst3)
+        resultStart = bookPrefix & sheetPrefix & resultColumn & tableRow
+        resultCells = objExcel.Range(resultStart & ":" & resultColumn & lastRow)
 
-        Dim YDZ As String
-        YDZ = 查找的内容.Value
-        Dim FindStr As String, i As Integer
-        FindStr = "" '初始化值
+        Dim lookupValue As String
+        lookupValue = 查找的内容.Value
+        Dim pattern As String, i As Integer
+        pattern = "" '初始化值
         ' Each character is followed by "*", so "abc" becomes "a*b*c*". MATCH type 0 then
         ' finds those characters in order with anything between them.
-        For i = 1 To Len(YDZ)
-            FindStr = FindStr & Mid(YDZ, i, 1) & "*"
+        For i = 1 To Len(lookupValue)
+            pattern = pattern & Mid(lookupValue, i, 1) & "*"
         Next
-        YDZ = Left(FindStr, Len(FindStr) - 1)
+        lookupValue = Left(pattern, Len(pattern) - 1)
 
         If _registrationState = "KK" And 查找的内容.Row > 50 Then
             fxNLOOK = "【未注册】50行内有效"
         Else
-            fxNLOOK = objExcel.WorksheetFunction.Index(gg, objExcel.WorksheetFunction.Match(FindStr, xc, 0))
+            fxNLOOK = objExcel.WorksheetFunction.Index(resultCells, objExcel.WorksheetFunction.Match(pattern, keyColumn, 0))
 
         End If
     End Function
@@ -190,16 +186,16 @@ Partial Public Class ChineseTextConverter
     Function fxDLOOK(查找值的单元格 As Excel.Range, 查找的区域范围 As Excel.Range, 返回第几列的值 As String, Optional _0精确匹配1模糊匹配 As Integer = 0) As Object
         On Error Resume Next
 
-        Dim Dv As Long, R_N As Long, wszh As Long
+        Dim i As Long, tableRow As Long, matchCount As Long
 
-        Dim YDZ As String, key As Microsoft.Win32.RegistryKey
-        Dim XM As String, SN As String, xc As Excel.Range, gg As Excel.Range
+        Dim pattern As String, key As Microsoft.Win32.RegistryKey
+        Dim tableAddress As String, tableSheet As String, cellsAbove As Excel.Range, table As Excel.Range
 
-        Dim sdd As String, sdc As String
+        Dim lookupSheet As String, lookupBook As String
 
-        Dim rg As String
-        Dim YDZ_DD As String
-        Dim Brr As Object, Col_A As Long
+        Dim columnTop As String
+        Dim lookupAddress As String
+        Dim tableValues As Object, tableColumn As Long
 
         Dim objExcel As Excel.Application
         objExcel = GetObject(, "Excel.Application")
@@ -211,96 +207,95 @@ Partial Public Class ChineseTextConverter
         '如果密码为空，设置另一个密码---该密码不可能通过加密算法获得
         If _registrationState = "" Then _registrationState = "KK"
 
-        Dim CounT As Long
+        Dim occurrence As Long
 
         ' Mode 0 uses the cell as a Like pattern as it stands. Mode 1 wraps it in "*" for a
         ' contains match. Option Compare Text makes both case-insensitive.
         If _0精确匹配1模糊匹配 = 0 Then       '精确匹配和模糊匹配
-            YDZ = 查找值的单元格.Value
+            pattern = 查找值的单元格.Value
         Else
-            YDZ = "*" & 查找值的单元格.Value & "*"
+            pattern = "*" & 查找值的单元格.Value & "*"
         End If
         '-----------------查找的数据是否唯一时-----------------------
 
-        YDZ_DD = 查找值的单元格.Address
+        lookupAddress = 查找值的单元格.Address
         ' COUNTIF from row 1 down to this cell counts how often the value has appeared so far.
         ' The loop returns that numbered match, so the third "X" in a column gets the third
         ' matching row.
-        rg = Split(YDZ_DD, "$")(1)
-        rg = rg & "1"
-        xc = 查找值的单元格.Parent.Range(rg & ":" & YDZ_DD)
-        CounT = objExcel.WorksheetFunction.CountIf(xc, 查找值的单元格.Value)
+        columnTop = Split(lookupAddress, "$")(1)
+        columnTop = columnTop & "1"
+        cellsAbove = 查找值的单元格.Parent.Range(columnTop & ":" & lookupAddress)
+        occurrence = objExcel.WorksheetFunction.CountIf(cellsAbove, 查找值的单元格.Value)
 
         '--------------------------------------------------------------
-        sdc = 查找值的单元格.Parent.Parent.Name
-        sdd = 查找值的单元格.Parent.Name
+        lookupBook = 查找值的单元格.Parent.Parent.Name
+        lookupSheet = 查找值的单元格.Parent.Name
         '处理跨表处理
-        XM = 查找的区域范围.Address
-        SN = 查找的区域范围.Parent.Name
-        Dim wbk As String
-        wbk = 查找的区域范围.Parent.Parent.Name
-        Dim chst3 As String
-        Dim chst1 As String, chst2 As String
-        Dim abc As String, bcd As String, bb1 As String, bc As String
-        chst1 = Split(XM, ":")(0)
-        chst2 = Split(XM, ":")(1)
-        bb1 = Split(chst2, "$")(1)
-        chst3 = Split(chst2, "$")(2)
-        If chst3 = "" Then
-            bc = objExcel.Workbooks(wbk).Sheets(SN).UsedRange.EntireColumn.rows.Count
-            If bc <= 65536 Then
-                chst3 = objExcel.Workbooks(wbk).Sheets(SN).Range(chst1 & "65536").End(3).Row  '获取最后一个非空白单元格的行号
+        tableAddress = 查找的区域范围.Address
+        tableSheet = 查找的区域范围.Parent.Name
+        Dim tableBook As String
+        tableBook = 查找的区域范围.Parent.Parent.Name
+        Dim lastRow As String
+        Dim firstCell As String, lastCell As String
+        Dim sheetPrefix As String, tableStart As String, lastColumn As String, bookPrefix As String, sheetRows As String
+        firstCell = Split(tableAddress, ":")(0)
+        lastCell = Split(tableAddress, ":")(1)
+        lastColumn = Split(lastCell, "$")(1)
+        lastRow = Split(lastCell, "$")(2)
+        If lastRow = "" Then
+            sheetRows = objExcel.Workbooks(tableBook).Sheets(tableSheet).UsedRange.EntireColumn.rows.Count
+            If sheetRows <= 65536 Then
+                lastRow = objExcel.Workbooks(tableBook).Sheets(tableSheet).Range(firstCell & "65536").End(3).Row  '获取最后一个非空白单元格的行号
             Else
-                chst3 = objExcel.Workbooks(wbk).Sheets(SN).Range(chst1 & "1048576").End(3).Row
+                lastRow = objExcel.Workbooks(tableBook).Sheets(tableSheet).Range(firstCell & "1048576").End(3).Row
             End If
-            chst1 = chst1 & "1"
+            firstCell = firstCell & "1"
         End If
-        If sdc = wbk Then
-            bc = ""
-            If sdd = SN Then
-                abc = "'" & SN & "'!" '处理同一个工作表的情况
+        If lookupBook = tableBook Then
+            bookPrefix = ""
+            If lookupSheet = tableSheet Then
+                sheetPrefix = "'" & tableSheet & "'!" '处理同一个工作表的情况
             Else
-                abc = "'" & SN & "'!"
+                sheetPrefix = "'" & tableSheet & "'!"
             End If
         Else
-            bc = "'" & "[" & wbk & "]"
-            abc = SN & "'!"
+            bookPrefix = "'" & "[" & tableBook & "]"
+            sheetPrefix = tableSheet & "'!"
         End If
-        bcd = bc & abc & chst1
-        Dim wf As Object, wn As Long
-        wf = 返回第几列的值
-        gg = objExcel.Range(bcd & ":" & bb1 & chst3)
-        Brr = gg.Value
+        tableStart = bookPrefix & sheetPrefix & firstCell
+        Dim columnOffset As Long
+        table = objExcel.Range(tableStart & ":" & lastColumn & lastRow)
+        tableValues = table.Value
 
 
-        R_N = gg.Row
-        Col_A = gg.Column
+        tableRow = table.Row
+        tableColumn = table.Column
 
         If _registrationState = "KK" And 查找值的单元格.Row > 50 Then
             fxDLOOK = "【未注册】50行内有效"
         Else
 
             ' Only the first column of the range is tested against the pattern.
-            For Dv = 1 To UBound(Brr)
-                If Brr(Dv, 1) Like YDZ Then
-                    wszh = wszh + 1
-                    If wszh = CounT Then
-                        If IsNumeric(wf) Then
-                            wn = wf
+            For i = 1 To UBound(tableValues)
+                If tableValues(i, 1) Like pattern Then
+                    matchCount = matchCount + 1
+                    If matchCount = occurrence Then
+                        If IsNumeric(返回第几列的值) Then
+                            columnOffset = 返回第几列的值
                             ' A column number of 0 is treated the same as 1.
-                            If wn > 0 Then wn = wn - 1
-                            fxDLOOK = gg.Parent.Cells(Dv + R_N - 1, Col_A + wn).Value
+                            If columnOffset > 0 Then columnOffset = columnOffset - 1
+                            fxDLOOK = table.Parent.Cells(i + tableRow - 1, tableColumn + columnOffset).Value
                         Else
-                            fxDLOOK = gg.Parent.Cells(Dv + R_N - 1, wf).Value
+                            fxDLOOK = table.Parent.Cells(i + tableRow - 1, 返回第几列的值).Value
                         End If
                         Exit For
                     End If
                 End If
-            Next Dv
+            Next i
         End If
 
         ' The loop ran past the last row without a qualifying match, so the result is empty.
-        If Dv > UBound(Brr) Then
+        If i > UBound(tableValues) Then
             fxDLOOK = ""
         End If
 
