@@ -9,93 +9,91 @@ Partial Public Class ChineseTextConverter
     '从字符串中，提取出数字，支持小数点,或除了数字外的其他字符串
     Public Function ExtractTextSegment(ByVal 字符所在单元格 As String, Optional ByVal 字符类型_数字0非数字1 As Integer = False, Optional ByVal 提取第几段字符_0为最后一个 As Integer = 1) As Object
         On Error Resume Next
-        Dim 那个正则 As Object : 那个正则 = CreateObject("VBSCRIPT.REGEXP")
-        Dim i As Object, j As Object, k As Object
+        Dim 正则表达对象 As Object : 正则表达对象 = CreateObject("VBSCRIPT.REGEXP")
+        Dim Matches As Object, k As Object
         Dim 段字符 As Object
         If 字符类型_数字0非数字1 = "0" Then
-            j = 字符所在单元格
             ' Position is 1-based. 0, or any position past the last match, takes the last match.
             k = 提取第几段字符_0为最后一个 - 1
-            With 那个正则
-                .Global = True : .Pattern = "\d+(\.\d+)?" : i = .Execute(j)
-                If k >= i.Count Or k = -1 Then k = i.Count - 1
-                段字符 = i.Item(k).Value
+            With 正则表达对象
+                .Global = True : .Pattern = "\d+(\.\d+)?" : Matches = .Execute(字符所在单元格)
+                If k >= Matches.Count Or k = -1 Then k = Matches.Count - 1
+                段字符 = Matches.Item(k).Value
             End With
             ' The first pattern takes lone digits too, so this fallback runs only when there is
             ' no digit at all.
             If 段字符 = "" Then
-                With 那个正则
-                    .Global = True : .Pattern = "[0-9]" : i = .Execute(j)
-                    If k >= i.Count Or k = -1 Then k = i.Count - 1
-                    段字符 = i.Item(k).Value
+                With 正则表达对象
+                    .Global = True : .Pattern = "[0-9]" : Matches = .Execute(字符所在单元格)
+                    If k >= Matches.Count Or k = -1 Then k = Matches.Count - 1
+                    段字符 = Matches.Item(k).Value
                 End With
             End If
             ExtractTextSegment = 段字符
         Else
-            j = 字符所在单元格
             k = 提取第几段字符_0为最后一个 - 1
 
-            With 那个正则
+            With 正则表达对象
                 ' Only runs of two or more non-digit characters match.
-                .Global = True : .Pattern = "\D+\D+" : i = .Execute(j)
-                If k >= i.Count Or k = -1 Then k = i.Count - 1
-                ExtractTextSegment = i.Item(k).Value
+                .Global = True : .Pattern = "\D+\D+" : Matches = .Execute(字符所在单元格)
+                If k >= Matches.Count Or k = -1 Then k = Matches.Count - 1
+                ExtractTextSegment = Matches.Item(k).Value
             End With
         End If
-        那个正则 = Nothing
+        正则表达对象 = Nothing
     End Function
 
 
     Public Function ToChineseCurrency(ByVal 数字内容 As Excel.Range) As Object
         On Error Resume Next
-        Dim 数字 As String, 文字 As String, 角或分 As String, 元 As String, 文字变分 As String
-        Dim zhengshu, xiaoshu
-        Dim daxie
-        Dim zhiding_jf As String
+        Dim 整数大写 As String, 分大写 As String, 角字 As String, 元 As String, 角大写 As String
+        Dim 整数部分, 小数部分
+        Dim 分位小数
+        Dim 结尾字 As String
         Dim xls As Object : xls = GetObject(, "Excel.Application")
-        Dim 乘数
+        Dim 金额
         Dim 正负号 As String
 
-        乘数 = 数字内容.Value
+        金额 = 数字内容.Value
         '***** 整数与小数分开 ******
-        zhengshu = Int(xls.Round(Abs(乘数), 2))
+        整数部分 = Int(xls.Round(Abs(金额), 2))
         ' Excel's Round rounds halves away from zero, unlike the imported Math.Round.
-        xiaoshu = xls.Round(Abs(乘数) - zhengshu, 2)
+        小数部分 = xls.Round(Abs(金额) - 整数部分, 2)
         '*********  整数大写  **************
-        daxie = (xiaoshu * 10 - Int(xiaoshu * 10)) / 10
-        数字 = xls.Text(zhengshu, "[DBNum2]")
+        分位小数 = (小数部分 * 10 - Int(小数部分 * 10)) / 10
+        整数大写 = xls.Text(整数部分, "[DBNum2]")
         元 = "元"
-        If xiaoshu < 0.1 Then
-            角或分 = ""
+        If 小数部分 < 0.1 Then
+            角字 = ""
         Else
-            角或分 = "角"
+            角字 = "角"
         End If
-        If daxie < 0.01 Then
-            zhiding_jf = "整"
+        If 分位小数 < 0.01 Then
+            结尾字 = "整"
         Else
-            zhiding_jf = "分"
+            结尾字 = "分"
         End If
 
 
         '*********** 小数大写  **************
-        If daxie < 0.01 Then
-            文字 = ""
+        If 分位小数 < 0.01 Then
+            分大写 = ""
         Else
-            文字 = xls.Text(xls.Round(daxie * 100, 0), "[DBNum2]")
+            分大写 = xls.Text(xls.Round(分位小数 * 100, 0), "[DBNum2]")
         End If
         ' For 12.05 this gives 零, so the result is 壹拾贰元零伍分.
-        If xiaoshu = 0 Then
-            文字变分 = ""
+        If 小数部分 = 0 Then
+            角大写 = ""
         Else
-            文字变分 = xls.Text(Int(xiaoshu * 10), "[DBNum2]")
+            角大写 = xls.Text(Int(小数部分 * 10), "[DBNum2]")
         End If
 
-        If 乘数 < 0 Then
+        If 金额 < 0 Then
             正负号 = "负"
         Else
             正负号 = ""
         End If
-        ToChineseCurrency = 正负号 & 数字 & 元 & 文字变分 & 角或分 & 文字 & zhiding_jf
+        ToChineseCurrency = 正负号 & 整数大写 & 元 & 角大写 & 角字 & 分大写 & 结尾字
     End Function
 
 
