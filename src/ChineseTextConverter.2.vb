@@ -9,96 +9,95 @@ Partial Public Class ChineseTextConverter
       ' An error in any step is skipped rather than raised, so a partial result can still be
       ' returned.
       On Error Resume Next
-      Dim aa As Object, ccc As String, i As Object, p As Integer, lg As Object
-      ccc = Trim(汉字所在单元格)
+      Dim code As Object, text As String, i As Object, length As Object
+      text = Trim(汉字所在单元格)
       ' Empty input skips the loop and returns "".
-      lg = Len(Trim(ccc))
-      Dim sp As String = "" : Dim sp1 As String
+      length = Len(Trim(text))
+      Dim initials As String = "" : Dim separator As String
       ' The separator follows every character, so with spaces on the result ends in a space.
-      If _0无空格_1加空格 = 1 Then sp1 = " " Else sp1 = ""
-      ' Any value other than 1 gives upper case.
-      p = _0大写_1小写
-      For i = 1 To lg
+      If _0无空格_1加空格 = 1 Then separator = " " Else separator = ""
+      For i = 1 To length
          ' Asc gives the character's code in the system ANSI code page. For a double-byte
          ' character the value can be negative, so Hex then has leading FFFF digits.
-         aa = "&H" & Hex(Asc(Mid(ccc, i, 1)))
+         code = "&H" & Hex(Asc(Mid(text, i, 1)))
          ' Dropping FFFF leaves the 16-bit code, e.g. "&HB0A1" = 45217, the first value of the "a"
          ' range. Select Case converts the "&H" string to a number.
-         aa = Replace(aa, "FFFF", "", 1, , vbTextCompare)
-         If p = 1 Then '转为小写字母
+         code = Replace(code, "FFFF", "", 1, , vbTextCompare)
+         ' Any value other than 1 gives upper case.
+         If _0大写_1小写 = 1 Then '转为小写字母
             ' The ranges ascend by code value, and none of them produces i, u or v.
-            Select Case aa
-               Case 45217 To 45252 : sp = sp & "a" & sp1
-               Case 45253 To 45760 : sp = sp & "b" & sp1
-               Case 45761 To 46317 : sp = sp & "c" & sp1
-               Case 46318 To 46825 : sp = sp & "d" & sp1
-               Case 46826 To 47009 : sp = sp & "e" & sp1
-               Case 47010 To 47296 : sp = sp & "f" & sp1
+            Select Case code
+               Case 45217 To 45252 : initials = initials & "a" & separator
+               Case 45253 To 45760 : initials = initials & "b" & separator
+               Case 45761 To 46317 : initials = initials & "c" & separator
+               Case 46318 To 46825 : initials = initials & "d" & separator
+               Case 46826 To 47009 : initials = initials & "e" & separator
+               Case 47010 To 47296 : initials = initials & "f" & separator
 
-               Case 47297 To 47613 : sp = sp & "g" & sp1
-               Case 47614 To 48118 : sp = sp & "h" & sp1
-               Case 48119 To 49061 : sp = sp & "j" & sp1
+               Case 47297 To 47613 : initials = initials & "g" & separator
+               Case 47614 To 48118 : initials = initials & "h" & separator
+               Case 48119 To 49061 : initials = initials & "j" & separator
 
-               Case 49062 To 49323 : sp = sp & "k" & sp1
-               Case 49324 To 49895 : sp = sp & "l" & sp1
-               Case 49896 To 50370 : sp = sp & "m" & sp1
+               Case 49062 To 49323 : initials = initials & "k" & separator
+               Case 49324 To 49895 : initials = initials & "l" & separator
+               Case 49896 To 50370 : initials = initials & "m" & separator
 
-               Case 50371 To 50613 : sp = sp & "n" & sp1
-               Case 50614 To 50621 : sp = sp & "o" & sp1
-               Case 50622 To 50905 : sp = sp & "p" & sp1
+               Case 50371 To 50613 : initials = initials & "n" & separator
+               Case 50614 To 50621 : initials = initials & "o" & separator
+               Case 50622 To 50905 : initials = initials & "p" & separator
 
-               Case 50906 To 51386 : sp = sp & "q" & sp1
-               Case 51387 To 51445 : sp = sp & "r" & sp1
-               Case 51446 To 52217 : sp = sp & "s" & sp1
+               Case 50906 To 51386 : initials = initials & "q" & separator
+               Case 51387 To 51445 : initials = initials & "r" & separator
+               Case 51446 To 52217 : initials = initials & "s" & separator
 
                ' One code outside the main ranges also maps to t.
-               Case 52218 To 52697 : sp = sp & "t" & sp1 : Case 60869 : sp = sp & "t" & sp1
-               Case 52698 To 52979 : sp = sp & "w" & sp1
+               Case 52218 To 52697 : initials = initials & "t" & separator : Case 60869 : initials = initials & "t" & separator
+               Case 52698 To 52979 : initials = initials & "w" & separator
 
-               Case 52980 To 53688 : sp = sp & "x" & sp1
-               Case 53689 To 54480 : sp = sp & "y" & sp1
-               Case 54481 To 55289 : sp = sp & "z" & sp1
+               Case 52980 To 53688 : initials = initials & "x" & separator
+               Case 53689 To 54480 : initials = initials & "y" & separator
+               Case 54481 To 55289 : initials = initials & "z" & separator
                ' Characters outside every range, such as ASCII letters and digits, pass through
                ' unchanged.
-               Case Else : sp = sp & Mid(ccc, i, 1) & sp1
+               Case Else : initials = initials & Mid(text, i, 1) & separator
             End Select
          Else '否则转为大写字母
-            Select Case aa
-               Case 45217 To 45252 : sp = sp & "A" & sp1
-               Case 45253 To 45760 : sp = sp & "B" & sp1
-               Case 45761 To 46317 : sp = sp & "C" & sp1
-               Case 46318 To 46825 : sp = sp & "D" & sp1
-               Case 46826 To 47009 : sp = sp & "E" & sp1
-               Case 47010 To 47296 : sp = sp & "F" & sp1
+            Select Case code
+               Case 45217 To 45252 : initials = initials & "A" & separator
+               Case 45253 To 45760 : initials = initials & "B" & separator
+               Case 45761 To 46317 : initials = initials & "C" & separator
+               Case 46318 To 46825 : initials = initials & "D" & separator
+               Case 46826 To 47009 : initials = initials & "E" & separator
+               Case 47010 To 47296 : initials = initials & "F" & separator
 
-               Case 47297 To 47613 : sp = sp & "G" & sp1
-               Case 47614 To 48118 : sp = sp & "H" & sp1
-               Case 48119 To 49061 : sp = sp & "J" & sp1
+               Case 47297 To 47613 : initials = initials & "G" & separator
+               Case 47614 To 48118 : initials = initials & "H" & separator
+               Case 48119 To 49061 : initials = initials & "J" & separator
 
-               Case 49062 To 49323 : sp = sp & "K" & sp1
-               Case 49324 To 49895 : sp = sp & "L" & sp1
-               Case 49896 To 50370 : sp = sp & "M" & sp1
+               Case 49062 To 49323 : initials = initials & "K" & separator
+               Case 49324 To 49895 : initials = initials & "L" & separator
+               Case 49896 To 50370 : initials = initials & "M" & separator
 
-               Case 50371 To 50613 : sp = sp & "N" & sp1
-               Case 50614 To 50621 : sp = sp & "O" & sp1
-               Case 50622 To 50905 : sp = sp & "P" & sp1
+               Case 50371 To 50613 : initials = initials & "N" & separator
+               Case 50614 To 50621 : initials = initials & "O" & separator
+               Case 50622 To 50905 : initials = initials & "P" & separator
 
-               Case 50906 To 51386 : sp = sp & "Q" & sp1
-               Case 51387 To 51445 : sp = sp & "R" & sp1
-               Case 51446 To 52217 : sp = sp & "S" & sp1
+               Case 50906 To 51386 : initials = initials & "Q" & separator
+               Case 51387 To 51445 : initials = initials & "R" & separator
+               Case 51446 To 52217 : initials = initials & "S" & separator
 
-               Case 52218 To 52697 : sp = sp & "T" & sp1 : Case 60869 : sp = sp & "T" & sp1
+               Case 52218 To 52697 : initials = initials & "T" & separator : Case 60869 : initials = initials & "T" & separator
 
-               Case 52698 To 52979 : sp = sp & "W" & sp1
+               Case 52698 To 52979 : initials = initials & "W" & separator
 
-               Case 52980 To 53688 : sp = sp & "X" & sp1
-               Case 53689 To 54480 : sp = sp & "Y" & sp1
-               Case 54481 To 55289 : sp = sp & "Z" & sp1
-               Case Else : sp = sp & Mid(ccc, i, 1) & sp1
+               Case 52980 To 53688 : initials = initials & "X" & separator
+               Case 53689 To 54480 : initials = initials & "Y" & separator
+               Case 54481 To 55289 : initials = initials & "Z" & separator
+               Case Else : initials = initials & Mid(text, i, 1) & separator
             End Select
          End If
       Next
-      Return sp
+      Return initials
    End Function
 
 
