@@ -110,20 +110,20 @@ Partial Public Class ChineseTextConverter
     End Function
 
     Function RankPersonalScore(ByVal 成绩库_单列 As Microsoft.Office.Interop.Excel.Range, ByVal 个人成绩 As Double)
-        Dim 对象 = CreateObject("scripting.dictionary")
+        Dim 更高分 = CreateObject("scripting.dictionary")
         Dim 相等数 As Long
-        Dim singleresult As Microsoft.Office.Interop.Excel.Range
+        Dim 成绩格 As Microsoft.Office.Interop.Excel.Range
         ' Rank is one plus the count of distinct higher scores: for 90, 90, 85 and score 85 it is
         ' 2. The text "越界" comes back when the score is not in the column.
-        For Each singleresult In 成绩库_单列
-            If singleresult.Value = 个人成绩 Then
+        For Each 成绩格 In 成绩库_单列
+            If 成绩格.Value = 个人成绩 Then
                 相等数 += 1
-            ElseIf singleresult.Value > 个人成绩 Then
-                对象(singleresult.Value * 1) = 1
+            ElseIf 成绩格.Value > 个人成绩 Then
+                更高分(成绩格.Value * 1) = 1
             End If
         Next
         If 相等数 > 0 Then
-            Return 对象.Count + 1
+            Return 更高分.Count + 1
         Else
             Return "越界"
         End If
